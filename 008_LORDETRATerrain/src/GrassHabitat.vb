@@ -1,0 +1,8 @@
+' Habitats whose order sets each one's block of grass-patch sprites.
+Public Enum GrassHabitat
+    Meadow
+    Woodland
+    Verge
+    Trampled
+    Dune
+End Enum
