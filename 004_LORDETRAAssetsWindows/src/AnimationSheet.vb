@@ -96,7 +96,7 @@ Friend Module AnimationSheet
                 ' collected row by row, then left to right, which for a saved sheet is the order
                 ' SaveFrames wrote.
                 For top = 0 To sheet.Height - 3
-                    For left = 0 To sheet.Width - 3
+                    For left As Integer = 0 To sheet.Width - 3
                         If border(left, top) AndAlso border(left + 1, top) AndAlso border(left, top + 1) Then
                             Dim bounds = FindFrameBounds(border, left, top)
                             If Not bounds.IsEmpty Then

@@ -36,7 +36,7 @@ Public Module WindowsDrawing
             Select Case command.Kind
                 Case DrawCommandKind.Clear
                     target.Clear(command.Color)
-                Case DrawCommandKind.SpritePreview
+                Case DrawCommandKind.DrawAssetPreview
                     Dim preview = assets.PreviewBitmap(command.Preview)
                     If preview Is Nothing Then
                         Continue For
@@ -53,44 +53,44 @@ Public Module WindowsDrawing
                                                               destination.Y + (destination.Height - height) \ 2,
                                                               width,
                                                               height))
-                Case DrawCommandKind.TerrainTint
+                Case DrawCommandKind.SetSpriteTint
                     pendingTerrainTint = command.Color
-                Case DrawCommandKind.LandscapeLayer
+                Case DrawCommandKind.DrawObstructingPlant
                     ' The occlusion test result is passed to the lookup alongside the current
                     ' tint.
                     Dim tintedLayer = assets.LandscapeSprite(command.SpriteId, pendingTerrainTint, assets.IsSpriteOccluded(command.SpriteId, command.Bounds, command.OccludingSprites))
                     target.DrawBitmap(tintedLayer, command.Bounds)
-                Case DrawCommandKind.TerrainFadeStep
+                Case DrawCommandKind.DrawFadedSprite
                     ' Fade steps are out of 32: step 8 draws at 0.25 opacity, step 32 at full
                     ' opacity.
                     target.DrawBitmap(assets.GetSprite(command.SpriteId), command.Bounds, CSng(command.FadeStep / 32.0R))
-                Case DrawCommandKind.Surface,
-                     DrawCommandKind.PolygonSprite,
-                     DrawCommandKind.PolygonSpriteMask,
-                     DrawCommandKind.PolygonSpriteSurface
+                Case DrawCommandKind.DrawSurfaceSprite,
+                     DrawCommandKind.DrawSprite,
+                     DrawCommandKind.FillSurfaceMask,
+                     DrawCommandKind.DrawPrismSurface
                     Dim surfaceBounds = command.Bounds
                     ' Only the two mask kinds use the command's mask, and water handling applies
                     ' only when there is no mask.
-                    Dim mask = If(command.Kind = DrawCommandKind.PolygonSpriteSurface OrElse command.Kind = DrawCommandKind.PolygonSpriteMask, command.Mask, Nothing)
+                    Dim mask = If(command.Kind = DrawCommandKind.DrawPrismSurface OrElse command.Kind = DrawCommandKind.FillSurfaceMask, command.Mask, Nothing)
                     Dim isWater = mask Is Nothing AndAlso TerrainArt.IsWaterSprite(command.SpriteId)
                     Dim surface = If(mask Is Nothing, assets.GetSprite(command.SpriteId), assets.GetMask(mask, command.Color))
                     ' A plain polygon sprite takes the current terrain tint unless it is water or
                     ' no tint with visible alpha has been set.
-                    If command.Kind = DrawCommandKind.PolygonSprite AndAlso Not isWater AndAlso pendingTerrainTint.A <> 0 Then
+                    If command.Kind = DrawCommandKind.DrawSprite AndAlso Not isWater AndAlso pendingTerrainTint.A <> 0 Then
                         surface = assets.LandscapeSprite(command.SpriteId, pendingTerrainTint, False)
                     End If
                     ' PolygonSpriteSurface builds a prism, with gentleSlope true only for unmasked
                     ' art that is not water, route, grass patch, estuary or shore bank; Surface
                     ' and PolygonSpriteMask build a surface, dropping lighting for water;
                     ' PolygonSprite is drawn as fetched.
-                    If command.Kind = DrawCommandKind.PolygonSpriteSurface Then
+                    If command.Kind = DrawCommandKind.DrawPrismSurface Then
                         Dim gentleSlope = mask Is Nothing AndAlso Not isWater AndAlso
                             Not TerrainArt.IsRouteSprite(command.SpriteId) AndAlso
                             Not TerrainArt.IsGrassPatch(command.SpriteId) AndAlso
                             Not TerrainArt.IsEstuaryArt(command.SpriteId) AndAlso
                             Not TerrainArt.IsShoreBank(command.SpriteId)
                         surface = assets.GetPrism(surface, surfaceBounds, command.Prism, gentleSlope)
-                    ElseIf command.Kind <> DrawCommandKind.PolygonSprite Then
+                    ElseIf command.Kind <> DrawCommandKind.DrawSprite Then
                         surface = assets.GetSurface(surface, surfaceBounds, command.Surface, If(isWater, Nothing, command.Lighting))
                     End If
                     If isWater Then
@@ -99,18 +99,18 @@ Public Module WindowsDrawing
                     Else
                         target.DrawBitmap(surface, surfaceBounds)
                     End If
-                Case DrawCommandKind.SpriteOutline,
-                     DrawCommandKind.GroupOutline
+                Case DrawCommandKind.DrawSpriteOutline,
+                     DrawCommandKind.DrawGroupOutline
                     ' Group outlines take their colour from Color, single sprite outlines from
                     ' OutlineColor.
-                    Dim outline = If(command.Kind = DrawCommandKind.GroupOutline,
+                    Dim outline = If(command.Kind = DrawCommandKind.DrawGroupOutline,
                         assets.GetGroupOutline(command.OutlineMembers, command.Bounds, command.Color),
                         assets.GetSpriteOutline(command.SpriteId, command.Bounds.Size, command.OutlineColor))
                     ' The outline is drawn 2 pixels larger on every side: 10x10 bounds at (5,5)
                     ' become 14x14 at (3,3).
                     Dim outlineBounds = Rectangle.Inflate(command.Bounds, 2, 2)
                     target.DrawBitmap(outline, outlineBounds)
-                Case DrawCommandKind.HalfOpacityUnit
+                Case DrawCommandKind.RevealOccludedSprite
                     ' This command draws a unit only when it is occluded; KeepOccludedUnitClear
                     ' then picks the normal sprite over the half-opacity one.
                     If Not assets.IsSpriteOccluded(command.SpriteId, command.Bounds, command.OccludingSprites) Then
@@ -119,20 +119,20 @@ Public Module WindowsDrawing
 
                     Dim unitSprite = If(command.KeepOccludedUnitClear, assets.GetSprite(command.SpriteId), assets.GetHalfOpacitySprite(command.SpriteId))
                     target.DrawBitmap(unitSprite, command.Bounds)
-                Case DrawCommandKind.Text
+                Case DrawCommandKind.DrawText
                     Dim text = assets.GetText(command.Text, command.FontFamily, command.FontSize, command.Color)
                     ' Only the location of Bounds is used; the text bitmap is drawn at its own
                     ' size.
                     target.DrawBitmap(text, New Rectangle(command.Bounds.Location, text.Size))
-                Case DrawCommandKind.Rectangle
+                Case DrawCommandKind.FillRectangle
                     target.DrawBitmap(assets.GetSolid(command.Color), command.Bounds)
-                Case DrawCommandKind.Mask
+                Case DrawCommandKind.FillOpacityMask
                     target.DrawBitmap(assets.GetMask(command.Mask, command.Color), command.Bounds)
                 Case DrawCommandKind.PushClip
                     target.PushClip(command.Bounds)
                 Case DrawCommandKind.PopClip
                     target.PopClip()
-                Case DrawCommandKind.ScaledLayer
+                Case DrawCommandKind.DrawScaledLayer
                     ' The base target throws here, so this command needs a target that overrides
                     ' DrawScaledLayer.
                     target.DrawScaledLayer(command)

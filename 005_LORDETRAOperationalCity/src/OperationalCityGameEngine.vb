@@ -877,6 +877,12 @@ Public NotInheritable Class OperationalCityGameEngine
         Return volleys
     End Function
 
+    ''' <summary>Takes one step of the computer player's turn; when it has nothing left to do, its turn ends.</summary>
+    Private Function AdvanceComputerTurn() As OrderResultClass
+        If commander Is Nothing Then commander = New ComputerCommander(Me, game.CurrentPlayerId)
+        Return If(commander.TakeAction(), EndTurn())
+    End Function
+
     ''' <summary>Ends the active player's turn, advances the table, and opens the next round.</summary>
     Public Function EndTurn() As OrderResultClass
         If game Is Nothing Then Return Reject("Start a game before ending a turn.")
@@ -1231,6 +1237,18 @@ Public NotInheritable Class OperationalCityGameEngine
             ' message.
             Return If(IsComputerTurn, New PlayerActionResult(False, "AI turn.", Nothing),
                 PresentAction(engine.Recruit(baseCell, typeId)))
+        End Function
+
+        Function SubmitOrder(order As UnitOrderClass) As PlayerActionResult _
+            Implements IPlayerGameSession.SubmitOrder
+            Return If(IsComputerTurn, New PlayerActionResult(False, "AI turn.", Nothing),
+                PresentAction(engine.ExecuteOrder(order)))
+        End Function
+
+        Function AdvanceComputerTurn() As PlayerActionResult _
+            Implements IPlayerGameSession.AdvanceComputerTurn
+            Return If(IsComputerTurn, PresentAction(engine.AdvanceComputerTurn()),
+                New PlayerActionResult(False, "Not the AI's turn.", Nothing))
         End Function
 
         Function IPlayerGameSession_EndTurn() As PlayerActionResult _
