@@ -104,12 +104,12 @@ Friend Module GrassTileArt
         Dim pebbleVariant = rng.Next(4)
         ' Mountain and Volcano hillsides get narrower tufts and no flowers. Other habitats have
         ' flowers three times in four.
-        Dim hillside = habitat = GrassHabitat.Mountain OrElse habitat = GrassHabitat.Volcano
+        Dim hillside = habitat = GrassHabitat.Dune OrElse habitat = GrassHabitat.Volcano
         Dim flowers = Not hillside AndAlso rng.Next(4) <> 0
         Dim hills() As Point = {New Point(85, 31), New Point(108, 64), New Point(85, 97), New Point(43, 97), New Point(20, 64), New Point(43, 31)}
         Dim hillCentre As Point
         ' The index stays inside the six hill points only for codes 64 through 87.
-        If habitat = GrassHabitat.Mountain Then hillCentre = hills((code - 64) \ 4)
+        If habitat = GrassHabitat.Dune Then hillCentre = hills((code - 64) \ 4)
         Using canvas = Graphics.FromImage(tile)
             canvas.InterpolationMode = InterpolationMode.NearestNeighbor
             canvas.PixelOffsetMode = PixelOffsetMode.Half
@@ -126,12 +126,12 @@ Friend Module GrassTileArt
                 ' Tufts are about two thirds as tall as wide, so width 15 gives height 10.
                 ' Mini-bush sprites are three fifths as tall, so width 25 gives 15.
                 Dim height = If(dryFlowerSource, width * 3 \ 5, (width * 2 + 1) \ 3)
-                If habitat = GrassHabitat.Mountain Then
+                If habitat = GrassHabitat.Dune Then
                     centreX = hillCentre.X + rng.Next(-13, 14)
                     baseY = hillCentre.Y + rng.Next(-11, 12)
                 End If
                 Dim bounds = New Rectangle(centreX - width \ 2, baseY - height, width, height)
-                Dim pathMargin = If(habitat = GrassHabitat.Mountain, 7, 3)
+                Dim pathMargin = If(habitat = GrassHabitat.Dune, 7, 3)
                 ' The larger HorizontalInset of the sprite's top and bottom rows, plus the margin,
                 ' must clear both sides of the tile.
                 Dim pathInset = Math.Max(geometry.HorizontalInset(bounds.Top), geometry.HorizontalInset(bounds.Bottom - 1)) + pathMargin

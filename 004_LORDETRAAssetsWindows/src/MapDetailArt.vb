@@ -158,7 +158,7 @@ Friend Module MapDetailArt
             Select Case kind
                 Case WildlifeKind.Butterfly : DrawButterfly(g, frame)
                 Case WildlifeKind.Rabbit : DrawRabbit(g, frame)
-                Case WildlifeKind.Bird : DrawBird(g, frame)
+                Case WildlifeKind.Songbird : DrawBird(g, frame)
                 Case WildlifeKind.Fish : DrawFish(g, frame)
             End Select
         End Using

@@ -41,11 +41,11 @@ Friend Module RouteTileArt
         Dim junction As Boolean = Enumerable.Range(0, 6).Count(Function(edge) (roads And (1 << edge)) <> 0) >= 3
         ' On Dirt tiles the two low river bits become a variant from 0 to 3. It bends the road
         ' spokes, offsets the dirt texture and reseeds the tufts. Other kinds use 0.
-        Dim flow As Integer = If(kind = TerrainKind.Dirt, rivers And 3, 0)
+        Dim flow As Integer = If(kind = TerrainKind.Road, rivers And 3, 0)
         Dim g As New HexTileGeometry(0)
         ' The sand under the water comes from the base tileset's brim sprite.
         Dim mouthBand() As Integer = If(TerrainArt.RiverChannel(kind),
-            TerrainTileBuilder.ReadPixels(sprite(TerrainArt.TileSprite(0, TerrainKind.WaterBrim))), Nothing)
+            TerrainTileBuilder.ReadPixels(sprite(TerrainArt.TileSprite(0, TerrainKind.Beach))), Nothing)
         ' The array starts zero-filled, so every pixel left unpainted, including those outside
         ' each row's hex span, stays fully transparent.
         Dim band((128 * 128) - 1) As Integer
@@ -90,13 +90,13 @@ Friend Module RouteTileArt
                 End If
 
                 ' A coast carries the same ruts as the road.
-                If TerrainArt.CarriesRoad(kind) OrElse kind = TerrainKind.Coast Then
+                If TerrainArt.CarriesRoad(kind) OrElse kind = TerrainKind.DestroyedBridge Then
                     ' River tiles pass −1 so their roads run straight, while other kinds bend by
                     ' the variant.
                     Dim across As Double = SpokeDistance(cx, cy, roads, along, If(TerrainArt.RiverChannel(kind), -1, flow))
                     Dim intoBank As Boolean = TerrainArt.RiverChannel(kind) AndAlso bank < 34
                     ' At the coastal verge the road gives way to the surf.
-                    Dim beyondSurf As Boolean = kind = TerrainKind.Coast AndAlso bank < 25 AndAlso
+                    Dim beyondSurf As Boolean = kind = TerrainKind.DestroyedBridge AndAlso bank < 25 AndAlso
                                                 Math.Abs(cx) + Math.Abs(cy) < 44 + grain * 0.28
                     ' A road narrows from 16 to 11 where it enters a river bank, and pixels judged
                     ' beyond the surf keep the ink already chosen.
@@ -202,7 +202,7 @@ Friend Module RouteTileArt
                 Dim bank As Double =
                     If(TerrainArt.RiverChannel(kind), RiverDistance(x, y, rivers, mouth), 999)
                 Dim across As Double =
-                    If(TerrainArt.CarriesRoad(kind) OrElse kind = TerrainKind.Coast,
+                    If(TerrainArt.CarriesRoad(kind) OrElse kind = TerrainKind.DestroyedBridge,
                        SpokeDistance(x - 63.5, y - 63.5, roads, Nothing, variation), 999)
                 ' A candidate is rejected if it sits on the road (under 11), in sand or water
                 ' (under 30), far from both bank and road edge, or within 9 by 6 of another tuft.
@@ -287,7 +287,7 @@ Friend Module RouteTileArt
             Return Paint(((options And 63) Or (1 << connectivity)) << 6, sprite, connectivity)
         End If
 
-        Dim land() As Integer = TerrainTileBuilder.ReadPixels(sprite(TerrainArt.TileSprite(0, TerrainKind.WaterBrim)))
+        Dim land() As Integer = TerrainTileBuilder.ReadPixels(sprite(TerrainArt.TileSprite(0, TerrainKind.Beach)))
         Dim strip As Integer = id - 1074807310
         Dim image As New Bitmap(128, 128, PixelFormat.Format32bppArgb)
         Dim g As New HexTileGeometry(0)

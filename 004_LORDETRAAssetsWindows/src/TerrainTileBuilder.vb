@@ -39,7 +39,7 @@ Public NotInheritable Class TerrainTileBuilder
     ''' <summary>
     ''' CreateSet handles the kinds in this order at every size.
     ''' </summary>
-    Private Shared ReadOnly GroundKinds As TerrainKind() = {TerrainKind.Sea, TerrainKind.Land, TerrainKind.Sand}
+    Private Shared ReadOnly GroundKinds As TerrainKind() = {TerrainKind.Sea, TerrainKind.Plains, TerrainKind.Beach}
     ''' <summary>
     ''' The default artwork folder is a TileArt subfolder of the application's base directory.
     ''' </summary>
@@ -368,10 +368,10 @@ Public NotInheritable Class TerrainTileBuilder
                 ' Facets with material None, and every facet when paintEdges is false, show
                 ' the ground only.
                 Dim paint As Integer() = Nothing
-                If paintEdges AndAlso facet.Material <> PrismMaterial.None Then
+                If paintEdges AndAlso facet.Material <> PrismMaterial.Top Then
                     ' The strip is looked up by facet index, by whether the facet is scree,
                     ' and by whether that facet's bit is set in TallCliffs.
-                    paint = artwork.PrismTexturePixels(facetIndex, facet.Material = PrismMaterial.Scree, (shape.TallCliffs And (1 << facetIndex)) <> 0)
+                    paint = artwork.PrismTexturePixels(facetIndex, facet.Material = PrismMaterial.Rock, (shape.TallCliffs And (1 << facetIndex)) <> 0)
                 End If
                 For y As Integer = top To bottom
                     Dim localY As Double = (y + 0.5) / scale
@@ -727,8 +727,8 @@ Public NotInheritable Class TerrainTileBuilder
     End Enum
 
     ''' <summary>
-    ''' Fills a new TerrainTileSet for sizes 16 to 128 in steps of 16 and three ground kinds
-    ''' each, 24 ground tiles in all. Each land tile also yields a relief sprite and 13
+    ''' Fills a new TerrainTileSet for the six zoom levels, 512 to 16 pixels, and three ground kinds
+    ''' each, 18 ground tiles in all. Each land tile also yields a relief sprite and 13
     ''' elevation bands, -3 to 9. After that the water palette is prepared, overlays and strips
     ''' are added for all six edges, and plant and grass sheets are loaded last. Any exception
     ''' disposes the partly filled set before it is rethrown.
@@ -736,7 +736,7 @@ Public NotInheritable Class TerrainTileBuilder
     Private Shared Function CreateSet(directory As String, operation As ArtworkOperation) As TerrainTileSet
         Dim artwork As New TerrainTileSet
         Try
-            For size As Integer = 16 To 128 Step 16
+            For size As Integer = HexTileGeometry.ClosestZoomLevel To HexTileGeometry.FarthestZoomLevel
                 Dim geometry As New HexTileGeometry(size)
 
                 For Each kind In GroundKinds
@@ -746,7 +746,7 @@ Public NotInheritable Class TerrainTileBuilder
                         Try
                             tile = LoadTile(directory, geometry, kind)
                             source = "Loaded from PNG"
-                        Catch ex As Exception When (size < TreeWidth OrElse kind = TerrainKind.Sand) AndAlso IsArtworkLoadError(ex)
+                        Catch ex As Exception When (geometry.Size < TreeWidth OrElse kind = TerrainKind.Beach) AndAlso IsArtworkLoadError(ex)
                             tile = CreateTile(geometry, kind)
                         End Try
                     Else
@@ -757,7 +757,7 @@ Public NotInheritable Class TerrainTileBuilder
                     ' tiles go through it again on every load.
                     artwork(size, kind) = tile
                     If kind = TerrainKind.Sea Then RemoveSeaGrid(tile, geometry)
-                    If kind = TerrainKind.Land Then
+                    If kind = TerrainKind.Plains Then
                         ' The relief sprite and the band sprites come from the land tile as
                         ' loaded or generated. The relief and original pixels are read once
                         ' and reused for all 13 bands.
@@ -787,7 +787,7 @@ Public NotInheritable Class TerrainTileBuilder
                 Next
             Next
 
-            ' PrepareWaterPalette runs once, after all 24 ground tiles are in the set and
+            ' PrepareWaterPalette runs once, after all 18 ground tiles are in the set and
             ' before the edge overlays are added.
             artwork.PrepareWaterPalette()
             ' Each of the six edges gets a contour, a normal and a tall cliff, a scree
@@ -1146,9 +1146,9 @@ Public NotInheritable Class TerrainTileBuilder
     Private Shared Function CreateTile(geometry As HexTileGeometry, kind As TerrainKind) As Bitmap
         Dim topColor As Color, bottomColor As Color
         Select Case kind
-            Case TerrainKind.Land
+            Case TerrainKind.Plains
                 topColor = Color.FromArgb(130, 155, 85) : bottomColor = Color.FromArgb(87, 117, 63)
-            Case TerrainKind.Sand
+            Case TerrainKind.Beach
                 topColor = Color.FromArgb(218, 201, 150) : bottomColor = Color.FromArgb(201, 177, 125)
             Case Else
                 topColor = Color.FromArgb(31, 79, 109) : bottomColor = Color.FromArgb(22, 59, 88)
@@ -1312,7 +1312,7 @@ Public NotInheritable Class TerrainTileBuilder
                     g.FillRectangle(weakLight, random.Next(128), random.Next(128), random.Next(3, 10), 1)
                 Next
             End Using
-        ElseIf kind = TerrainKind.Sand Then
+        ElseIf kind = TerrainKind.Beach Then
             Using highlight As New SolidBrush(Color.FromArgb(95, 255, 234, 187)), shadow As New SolidBrush(Color.FromArgb(80, 148, 122, 83))
                 For n As Integer = 1 To 120
                     g.FillRectangle(If(n Mod 3 = 0, highlight, shadow), random.Next(128), random.Next(128), random.Next(1, 4), 1)

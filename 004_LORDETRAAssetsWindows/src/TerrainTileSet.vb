@@ -157,7 +157,7 @@ Public NotInheritable Class TerrainTileSet
             image = MapDetailArt.ShoreBank(spriteId - 1074807430)
         ElseIf spriteId >= 1074807454 AndAlso spriteId < 1074807459 Then
             ' Sea bed tiles.
-            image = TerrainTileBuilder.SeaBed(spriteId - 1074807454, Tile(0, TerrainKind.Water), Tile(0, TerrainKind.Sand))
+            image = TerrainTileBuilder.SeaBed(spriteId - 1074807454, Tile(0, TerrainKind.Sea), Tile(0, TerrainKind.Beach))
         ElseIf spriteId >= 1074807459 AndAlso spriteId < 1074807971 Then
             ' Depth fades of the water patterns.
             Dim fadedSpriteId = spriteId - 1074807459
@@ -214,7 +214,7 @@ Public NotInheritable Class TerrainTileSet
                     TerrainArt.ForestGroundSprite(textureId))
                 ' The sand tile of the decoded level provides the transition, and the crushed or
                 ' forest ground for textureId is rendered first through GetBitmap.
-                image = TerrainTileBuilder.BlendBeachGround(New HexTileGeometry(level), Tile(level, TerrainKind.Sand), GetBitmap(ground), repeats, flipped)
+                image = TerrainTileBuilder.BlendBeachGround(New HexTileGeometry(level), Tile(level, TerrainKind.Beach), GetBitmap(ground), repeats, flipped)
             Else
                 ' Without a beach blend, the woodland tile is derived from the decoded ground
                 ' sprite, which may itself be rendered recursively.
@@ -223,7 +223,7 @@ Public NotInheritable Class TerrainTileSet
         ElseIf TerrainArt.TryDecodeBeachBlend(spriteId, level, textureId, repeats, flipped) Then
             ' Unlike the branch above, the texture is read straight from the main dictionary, so
             ' it must already be registered or this throws.
-            image = TerrainTileBuilder.BlendBeachGround(New HexTileGeometry(level), Tile(level, TerrainKind.Sand), bitmaps(textureId), repeats, flipped)
+            image = TerrainTileBuilder.BlendBeachGround(New HexTileGeometry(level), Tile(level, TerrainKind.Beach), bitmaps(textureId), repeats, flipped)
         End If
 
         If image IsNot Nothing Then

@@ -165,7 +165,7 @@ Public NotInheritable Class UnitSpriteBuilder
         ' SoarWingY is the default, so any animation other than March or Attack soars. Reach
         ' stays 0 unless attacking.
         Dim wingY As Integer = SoarWingY(frame), reach As Integer = 0
-        If animation = UnitSpriteAnimation.March Then wingY = FlapWingY(frame)
+        If animation = UnitSpriteAnimation.Movement Then wingY = FlapWingY(frame)
         If animation = UnitSpriteAnimation.Attack Then
             wingY = StrikeWingY(frame)
             reach = UnitArt.StrikeReach(frame)
@@ -304,10 +304,10 @@ Public NotInheritable Class UnitSpriteBuilder
                                 setId As Integer)
         ' Set 16 selects the muted drape colour and the foliage block further down.
         Dim masked As Boolean = setId = 16
-        Dim forwardCab As Boolean = pose = UnitSpriteAnimation.March
+        Dim forwardCab As Boolean = pose = UnitSpriteAnimation.Movement
         ' Using frame Mod 4 keeps the index inside the stride table for any frame. Halving
         ' gives 3, 1, -3, -1 across march frames and 0 in other poses.
-        Dim stride As Integer = If(pose = UnitSpriteAnimation.March, MarchStride(frame Mod MarchStride.Length) \ 2, 0)
+        Dim stride As Integer = If(pose = UnitSpriteAnimation.Movement, MarchStride(frame Mod MarchStride.Length) \ 2, 0)
         ' Marching, the trunk drops by |stride| \ 2, which is 1 on frames 0 and 2 and 0 on
         ' frames 1 and 3. In other poses it drops one pixel only on frame 2, a slow breathing
         ' bob.
@@ -500,7 +500,7 @@ Public NotInheritable Class UnitSpriteBuilder
                                   frame As Integer)
         ' Frame indexes the stride table directly, so it must be 0 to 3.
         Dim stride As Integer =
-            If(pose = UnitSpriteAnimation.March,
+            If(pose = UnitSpriteAnimation.Movement,
                MarchStride(frame) \ 2,
                0)
         ' Recoil for the weapon assembly in attack frames: 0, -3, -2, 0. Only the weapon and
@@ -543,7 +543,7 @@ Public NotInheritable Class UnitSpriteBuilder
                 FillBlock(g, Outline, 24 - stride, 41, 9, 4)
                 ' The bob stays in force for everything drawn afterwards in this branch,
                 ' including the final muzzle flash.
-                g.TranslateTransform(0, CSng(If(pose = UnitSpriteAnimation.March,
+                g.TranslateTransform(0, CSng(If(pose = UnitSpriteAnimation.Movement,
                     UnitArt.MarchBob(frame) \ 2,
                     UnitArt.IdleBob(frame) \ 2)))
                 FillBlock(g, Outline, 9, 17, 9, 15)
@@ -587,7 +587,7 @@ Public NotInheritable Class UnitSpriteBuilder
                     FillBlock(g, copper, wheelX + 3 + Math.Sign(stride), 39, 2, 3)
                 Next
                 ' Marching, the deck rises and falls by one pixel on odd frames.
-                g.TranslateTransform(0, CSng(If(pose = UnitSpriteAnimation.March, frame Mod 2, 0)))
+                g.TranslateTransform(0, CSng(If(pose = UnitSpriteAnimation.Movement, frame Mod 2, 0)))
                 FillBlock(g, Outline, 7, 29, 33, 10)
                 FillBlock(g, enamel, 8, 30, 30, 6)
                 FillBlock(g, rim, 10, 31, 23, 2)
@@ -666,9 +666,9 @@ Public NotInheritable Class UnitSpriteBuilder
         ' Halved march stride, zero outside March. Frame must be 0 to 3 for the table lookups
         ' here.
         Dim stride As Integer =
-            If(animation = UnitSpriteAnimation.March, MarchStride(frame) \ 2, 0)
+            If(animation = UnitSpriteAnimation.Movement, MarchStride(frame) \ 2, 0)
         Dim bob As Integer =
-            If(animation = UnitSpriteAnimation.March,
+            If(animation = UnitSpriteAnimation.Movement,
                UnitArt.MarchBob(frame) \ 2,
                UnitArt.IdleBob(frame) \ 2)
         Dim jaw As Integer =
@@ -788,7 +788,7 @@ Public NotInheritable Class UnitSpriteBuilder
         ' Marching lengthens the wake by one pixel per frame: 2 + frame gives a strip of 18 to
         ' 21 pixels wide. Other poses use a fixed 17.
         Dim wake As Integer =
-            If(pose = UnitSpriteAnimation.March, 2 + frame, 1)
+            If(pose = UnitSpriteAnimation.Movement, 2 + frame, 1)
         ' The back wake strip bobs with sway, but the lower foam line does not, so the water
         ' line stays steady.
         FillBlock(g, Color.FromArgb(113, 181, 189), 2, 38 + sway, 16 + wake, 2)
@@ -958,11 +958,11 @@ Public NotInheritable Class UnitSpriteBuilder
                                 canvas As Graphics,
                                 animation As UnitSpriteAnimation,
                                 frame As Integer)
-        Dim moving As Boolean = animation = UnitSpriteAnimation.March
+        Dim moving As Boolean = animation = UnitSpriteAnimation.Movement
         ' (frame And 1) = 1 tests for odd frames, so a marching truck lifts one pixel on
         ' frames 1 and 3.
         Dim bob As Integer =
-            If(animation = UnitSpriteAnimation.March AndAlso (frame And 1) = 1,
+            If(animation = UnitSpriteAnimation.Movement AndAlso (frame And 1) = 1,
                -1,
                0)
         ' Standing trucks pass 0, which fixes the spokes at their frame-0 position.
@@ -1302,7 +1302,7 @@ Public NotInheritable Class UnitSpriteBuilder
         Dim kick As Integer = 0
 
         Select Case animation
-            Case UnitSpriteAnimation.March
+            Case UnitSpriteAnimation.Movement
                 bob = UnitArt.MarchBob(frame)
                 step_ = MarchStride(frame)
             Case UnitSpriteAnimation.Attack
@@ -1420,7 +1420,7 @@ Public NotInheritable Class UnitSpriteBuilder
 
         ' March uses the run cycle for the legs. Attack uses the lunge both for the legs and
         ' for the head shift, so the dog springs forward as a whole.
-        If animation = UnitSpriteAnimation.March Then
+        If animation = UnitSpriteAnimation.Movement Then
             bob = UnitArt.MarchBob(frame)
             stride = RunStride(frame)
         ElseIf animation = UnitSpriteAnimation.Attack Then

@@ -5,4 +5,6 @@ Public Enum GrassHabitat
     Verge
     Trampled
     Dune
+    Volcano
+    Dry
 End Enum

@@ -1,0 +1,58 @@
+Public Class AssetsTests
+    ''' <summary>Draws onto a bitmap through GDI+, as a window's frame canvas does.</summary>
+    Private NotInheritable Class CanvasTarget
+        Inherits BitmapDrawTargetBase
+        Private ReadOnly canvas As Graphics
+        Private ReadOnly clips As New Stack(Of Region)()
+        Public Sub New(image As Bitmap)
+            canvas = Graphics.FromImage(image)
+            canvas.InterpolationMode = Drawing2D.InterpolationMode.NearestNeighbor
+            canvas.PixelOffsetMode = Drawing2D.PixelOffsetMode.Half
+        End Sub
+        Public Overrides Sub Clear(color As Color)
+            canvas.Clear(color)
+        End Sub
+        Public Overrides Sub DrawBitmap(image As Bitmap, destination As Rectangle, Optional opacity As Single = 1)
+            WindowsDrawing.DrawGdiBitmap(canvas, image, destination, opacity)
+        End Sub
+        Public Overrides Sub PushClip(bounds As Rectangle)
+            clips.Push(canvas.Clip)
+            canvas.SetClip(bounds, Drawing2D.CombineMode.Intersect)
+        End Sub
+        Public Overrides Sub PopClip()
+            canvas.Clip = clips.Pop()
+        End Sub
+    End Class
+
+    Private Shared ReadOnly Assets As New Lazy(Of WindowsBitmapAssets)(Function() New WindowsBitmapAssets(IO.Path.Combine(IO.Path.GetTempPath(), "LORDETRA.Tests.Art")))
+
+    <Fact>
+    Public Sub ReplayDrawsSpriteTextRectangleInsideClip()
+        Dim batch As New DrawingBatch()
+        batch.Clear(Color.Black)
+        batch.PushClip(New Rectangle(0, 0, 100, 60))
+        batch.FillRectangle(New Rectangle(50, 40, 100, 50), Color.Red)
+        batch.PopClip()
+        batch.DrawSprite(TerrainArt.TileSprite(0, TerrainKind.Plains), New Rectangle(0, 100, 128, 128))
+        batch.DrawText("LORDETRA", New Point(140, 10), "Arial", 20, Color.White)
+        Using image As New Bitmap(300, 240)
+            WindowsDrawing.Replay(batch, New CanvasTarget(image), Assets.Value)
+            Dim filled = image.GetPixel(60, 50)
+            Assert.True(filled.R > 64 AndAlso filled.G = 0 AndAlso filled.B = 0)
+            Assert.Equal(Color.Black.ToArgb(), image.GetPixel(60, 70).ToArgb())
+            Assert.NotEqual(Color.Black.ToArgb(), image.GetPixel(64, 164).ToArgb())
+            Dim lit = Enumerable.Range(140, 120).Count(Function(x) Enumerable.Range(10, 30).Any(Function(y) image.GetPixel(x, y).R > 128))
+            Assert.True(lit > 10)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BuildsTerrainTilesAndUnitSprites()
+        Dim art = Assets.Value
+        Dim size As New Size(64, 64)
+        Assert.True(art.IsSpritePixelVisible(TerrainArt.TileSprite(1, TerrainKind.Sea), size, New Point(32, 32)))
+        Assert.False(art.IsSpritePixelVisible(TerrainArt.TileSprite(1, TerrainKind.Sea), size, New Point(0, 0)))
+        Dim unit = UnitArt.GetSpriteId(1, UnitSpriteAnimation.Movement, 0)
+        Assert.Contains(Enumerable.Range(0, 64 * 64), Function(n) art.IsSpritePixelVisible(unit, size, New Point(n Mod 64, n \ 64)))
+    End Sub
+End Class
