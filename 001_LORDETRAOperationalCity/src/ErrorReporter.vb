@@ -23,7 +23,7 @@ Public Module DayCycle
     End Function
     Public Function IsNight(phase As DayPhase) As Boolean
         ' Ordinal comparison, so Night and every enum member declared after it count as night.
-        Return phase >= DayPhase.Night
+        Return phase >= DayPhase.Midnight
     End Function
 
     ''' <summary>Display name for a phase.</summary>

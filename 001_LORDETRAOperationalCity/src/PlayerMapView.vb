@@ -99,7 +99,7 @@ Public NotInheritable Class PlayerMapView
                 Me.visibility(x, y) = cellVisibility
                 ' Hidden cells keep the array defaults: Nothing elevation, no plant array and no
                 ' road bits.
-                If cellVisibility = PlayerHexVisibility.Unknown Then
+                If cellVisibility = PlayerHexVisibility.Unexplored Then
                     Me.tiles(x, y) = TerrainKind.Unknown
                 Else
                     Me.tiles(x, y) = tiles(x, y)
@@ -112,7 +112,7 @@ Public NotInheritable Class PlayerMapView
                                 ' A link is dropped when its neighbour lies off the map or is
                                 ' hidden, so roads cannot reveal unknown cells.
                                 If neighbor.X >= 0 AndAlso neighbor.Y >= 0 AndAlso neighbor.X < Width AndAlso neighbor.Y < Height AndAlso
-                                        (visibility Is Nothing OrElse visibility(neighbor.X, neighbor.Y) <> PlayerHexVisibility.Unknown) Then
+                                        (visibility Is Nothing OrElse visibility(neighbor.X, neighbor.Y) <> PlayerHexVisibility.Unexplored) Then
                                     knownRoadLinks(x, y) = CByte(knownRoadLinks(x, y) Or (1 << edge))
                                 End If
                             End If

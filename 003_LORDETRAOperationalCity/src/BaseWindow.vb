@@ -157,7 +157,7 @@ Friend NotInheritable Class BaseWindow
             For soldier As Integer = 0 To offer.Count - 1
                 ' Frames cycle through four variants, and odd soldiers drop 8 units to stagger
                 ' the row.
-                batch.DrawSprite(UnitArt.GetSpriteId(offer.SpriteSet, UnitSpriteAnimation.Breathing1, soldier Mod 4),
+                batch.DrawSprite(UnitArt.GetSpriteId(offer.SpriteSet, UnitSpriteAnimation.Idle, soldier Mod 4),
                                  Box(left + (251 - start) \ 2 + soldier * spacing, 183 + (soldier Mod 2) * 8, 65, 65))
             Next
             batch.DrawText($"{offer.Count} {If(offer.Count = 1, "individual", "individuals")}",

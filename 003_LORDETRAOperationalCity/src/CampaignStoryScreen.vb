@@ -39,7 +39,7 @@ Friend NotInheritable Class CampaignStoryScreen
 
     Protected Overrides Sub HandleKey(ByVal input As InputEvent)
         ' Repeats are ignored so holding Escape sends one request rather than many.
-        If input.Kind = InputEventKind.KeyDown AndAlso
+        If input.Kind = InputEventKind.KeyPressed AndAlso
                 input.Key = InputKey.Escape AndAlso
                 Not input.IsRepeat Then
             ' With no return screen given, Escape falls back to the main menu.

@@ -77,15 +77,15 @@ Friend NotInheritable Class CampaignStoryWindow
     ''' 3.75 s apart, three shell intervals, so each lands 0.7 s after shells 0, 3, 6 and 9 begin.
     ''' </summary>
     Private Shared ReadOnly finaleCues() As (Time As Double, Cue As ActionSound) = {
-        (10.4, ActionSound.CampaignLevelVictory),
-        (20.2, ActionSound.TurnFanfare),
-        (32.8, ActionSound.RadarScanning),
-        (43.8, ActionSound.CaptureComplete),
-        (53.9, ActionSound.SmallArmsHit),
-        (57.65, ActionSound.SmallArmsHit),
-        (61.4, ActionSound.SmallArmsHit),
-        (65.15, ActionSound.SmallArmsHit),
-        (71.2, ActionSound.CampaignLevelVictory)}
+        (10.4, ActionSound.GuardHurray),
+        (20.2, ActionSound.GuardNation),
+        (32.8, ActionSound.ArcDischarge),
+        (43.8, ActionSound.GuardHurray),
+        (53.9, ActionSound.Rifle),
+        (57.65, ActionSound.Rifle),
+        (61.4, ActionSound.Rifle),
+        (65.15, ActionSound.Rifle),
+        (71.2, ActionSound.GuardHurray)}
     ''' <summary>
     ''' Indexed by shell Mod 4 while the firework style uses shell Mod 5, so no colour and style
     ''' pair repeats among the ten shells.
@@ -162,8 +162,8 @@ Friend NotInheritable Class CampaignStoryWindow
             ' fanfare on the next line plays only on level 1, and only together with the march
             ' music.
             If Not playedHowl AndAlso clock.Elapsed.TotalSeconds >= 0.15 Then playedHowl = True : ui.Sounds?.Play(notes.IntroCue)
-            If Not playedMarch AndAlso clock.Elapsed.TotalSeconds >= 1.15 Then playedMarch = True : ui.Sounds?.SetMusic(TurnMusic.Marching) : If level = 1 Then ui.Sounds?.Play(ActionSound.TurnFanfare)
-            If Not playedRally AndAlso clock.Elapsed.TotalSeconds >= 4.8 Then playedRally = True : ui.Sounds?.Play(ActionSound.CaptureComplete)
+            If Not playedMarch AndAlso clock.Elapsed.TotalSeconds >= 1.15 Then playedMarch = True : ui.Sounds?.SetMusic(TurnMusic.GuardMarch) : If level = 1 Then ui.Sounds?.Play(ActionSound.GuardNation)
+            If Not playedRally AndAlso clock.Elapsed.TotalSeconds >= 4.8 Then playedRally = True : ui.Sounds?.Play(ActionSound.GuardHurray)
         ElseIf isFinale Then
             PlayFinaleCues(clock.Elapsed.TotalSeconds)
         ElseIf level > 1 AndAlso Not playedRally AndAlso clock.Elapsed.TotalSeconds >= 2.3 Then
@@ -228,7 +228,7 @@ Friend NotInheritable Class CampaignStoryWindow
         For i = 0 To 2
             Dim bob = CInt(13 * Math.Sin(seconds * 2.4 + i))
             DrawUnit(batch, 1, 645 + i * 113 - CInt((270 - 85 * i) * t) + bob,
-                411 + i * 12 + CInt(45 * t), 61 + i * 7 + CInt(54 * t), UnitSpriteAnimation.Move, seconds + i * 0.23, True)
+                411 + i * 12 + CInt(45 * t), 61 + i * 7 + CInt(54 * t), UnitSpriteAnimation.Movement, seconds + i * 0.23, True)
         Next
 
         ' Dusk tint whose alpha falls from 140 to 32 as the move completes.
@@ -240,7 +240,7 @@ Friend NotInheritable Class CampaignStoryWindow
             For row = 0 To 3
                 Dim x = -310 + CInt(426 * p) + column * 164 + row * 27
                 Dim y = 498 + column * 40 - (row Mod 2) * 13
-                Dim pose = If(p < 1, UnitSpriteAnimation.Move, UnitSpriteAnimation.Idle)
+                Dim pose = If(p < 1, UnitSpriteAnimation.Movement, UnitSpriteAnimation.Idle)
                 DrawUnit(batch, 0, x, y, 79 + column * 10, pose,
                     seconds + row * 0.15)
             Next
@@ -294,7 +294,7 @@ Friend NotInheritable Class CampaignStoryWindow
             Dim flagY = 524 - CInt(192 * lower) - CInt(10 * Math.Abs(Math.Sin(seconds * 20)) *
                 (1 - lower))
             DrawUnit(batch, 1, 650 + CInt(316 * lower), flagY,
-                110 - CInt(105 * lower), UnitSpriteAnimation.Move, seconds * 1.6)
+                110 - CInt(105 * lower), UnitSpriteAnimation.Movement, seconds * 1.6)
         End If
         For i = 0 To 2
             DrawVillager(batch, 210 + 72 * i, 529 - 17 * (i Mod 2), seconds + i * 0.17,
@@ -397,11 +397,11 @@ Friend NotInheritable Class CampaignStoryWindow
             Dim y = image.Y + CInt(image.Height * (0.708 + row * 0.022) +
                 Math.Sin(t * 2 + row) * 1.5)
             Dim size = Math.Max(5, CInt(image.Width * (0.04 + row * 0.01)))
-            Dim bg = UnitArt.GetSpriteId(If(row = 1, 22, 23), UnitSpriteAnimation.Move,
+            Dim bg = UnitArt.GetSpriteId(If(row = 1, 22, 23), UnitSpriteAnimation.Movement,
                 CInt(Math.Floor(t * 6 + row)) Mod 4)
             batch.DrawSprite(bg, New Rectangle(x - size \ 2, y - size, size, size))
         Next
-        For shell = 0 To 9
+        For shell As Integer = 0 To 9
             ' Age measures the time since shell start; shells are drawn only during their 2.6
             ' second life.
             Dim age = t - FirstFirework - shell * ShellInterval
@@ -471,7 +471,7 @@ Friend NotInheritable Class CampaignStoryWindow
                 Dim size = 72 + column * 8
                 batch.FillRectangle(Box(x - 15, foot - 4, 30, 4), Color.FromArgb(98, 36, 34, 48))
                 DrawUnit(batch, art, x, foot, size,
-                    If(part < 1, UnitSpriteAnimation.Move, UnitSpriteAnimation.Idle),
+                    If(part < 1, UnitSpriteAnimation.Movement, UnitSpriteAnimation.Idle),
                     t + column + row * 0.31)
             Next
         Next
@@ -612,13 +612,13 @@ Friend NotInheritable Class CampaignStoryWindow
         Next
         If briefing Then
             DrawUnit(batch, 11, 620 - CInt(244 * Progress(t, 0, 2.5)),
-                450 + CInt(27 * cable), 167, UnitSpriteAnimation.Move, t, True)
+                450 + CInt(27 * cable), 167, UnitSpriteAnimation.Movement, t, True)
             Exit Sub
         End If
         ' Debrief: a unit moves from x 643 to 38 over 6 seconds, carrying four passenger blocks
         ' that follow the same x.
         Dim pickup = 643 - CInt(605 * Progress(t, 0.2, 6))
-        DrawUnit(batch, 2, pickup, 448, 142, UnitSpriteAnimation.Move, t, True)
+        DrawUnit(batch, 2, pickup, 448, 142, UnitSpriteAnimation.Movement, t, True)
         For passenger = 0 To 3
             batch.FillRectangle(Box(pickup + 4 + 8 * passenger, 384 - (passenger Mod 2) * 4, 10, 12), Color.Wheat)
         Next
@@ -679,7 +679,7 @@ Friend NotInheritable Class CampaignStoryWindow
             batch.DrawSprite(209, Box(740, 232, 60, 60))
             For i = 0 To 1
                 DrawUnit(batch, 27, 820 - CInt(380 * Progress(t, i * 0.4, 5)) - i * 266,
-                    467 + i * 57, 123 + i * 25, UnitSpriteAnimation.Move, t + i, True)
+                    467 + i * 57, 123 + i * 25, UnitSpriteAnimation.Movement, t + i, True)
             Next
             Buoy(batch, 633, 522, t)
             Exit Sub
@@ -688,7 +688,7 @@ Friend NotInheritable Class CampaignStoryWindow
             FishingBoat(batch, 113 + 113 * i + CInt(308 * Progress(t, i * 0.5, 5)), 462 + i * 16, t + i)
         Next
         DrawUnit(batch, 23, 714 + CInt(112 * Progress(t, 0, 7)), 484, 136,
-            UnitSpriteAnimation.Move, t)
+            UnitSpriteAnimation.Movement, t)
     End Sub
     ''' <summary>
     ''' Level 10 has the same scene for briefing and debrief, which is why no briefing flag is
@@ -698,10 +698,10 @@ Friend NotInheritable Class CampaignStoryWindow
         batch.DrawSprite(219, Box(0, 134, 1000, 470))
         batch.FillRectangle(Box(0, 219, 1000, 351), Color.FromArgb(108, 27, 35, 64))
         DrawUnit(batch, 29, 407 + CInt(84 * Progress(t, 0, 6)), 466, 77,
-            UnitSpriteAnimation.Move, t)
+            UnitSpriteAnimation.Movement, t)
         DrawUnit(batch, 19, 777, 532, 137, UnitSpriteAnimation.Idle, t, True)
         DrawUnit(batch, 17, 889 - CInt(66 * Progress(t, 0, 3)), 548, 94,
-            UnitSpriteAnimation.Move, t, True)
+            UnitSpriteAnimation.Movement, t, True)
     End Sub
     ''' <summary>
     ''' Clamped smoothstep from 0 to 1 over [start, start + duration]: with start 0 and duration 2,
@@ -751,11 +751,11 @@ Friend NotInheritable Class CampaignStoryWindow
             Dim arrival = Progress(t, 0.2, 4.4)
             Dim toss = Progress(t, 0, 5)
             DrawUnit(batch, 2, 717 - CInt(570 * arrival), 508, 125,
-                UnitSpriteAnimation.Move, t, True)
+                UnitSpriteAnimation.Movement, t, True)
             For i = 0 To 1
                 Dim flightPart = Math.Sin(toss * Math.PI)
                 DrawUnit(batch, 3, 955 - CInt(880 * toss) + i * 111,
-                    312 + CInt(143 * flightPart) - i * 48, 112 - i * 20, UnitSpriteAnimation.Move,
+                    312 + CInt(143 * flightPart) - i * 48, 112 - i * 20, UnitSpriteAnimation.Movement,
                     t + i * 0.2, True)
             Next
             Exit Sub
@@ -764,7 +764,7 @@ Friend NotInheritable Class CampaignStoryWindow
         ' envelope travels 92 units right along a 25-unit arc.
         Dim walk = Progress(t, 0, 3.2)
         Dim handOver = Progress(t, 3, 1.3)
-        DrawUnit(batch, 2, 30 + CInt(540 * walk), 506, 135, UnitSpriteAnimation.Move, t)
+        DrawUnit(batch, 2, 30 + CInt(540 * walk), 506, 135, UnitSpriteAnimation.Movement, t)
         DrawVillager(batch, 687, 502, t, Color.IndianRed)
         DrawEnvelope(batch, 573 + CInt(92 * handOver),
             443 - CInt(25 * Math.Sin(handOver * Math.PI)))
@@ -821,7 +821,7 @@ Friend NotInheritable Class CampaignStoryWindow
         If briefing Then
             DrawVillager(batch, 330, 444, t * 0.28, Color.DarkSeaGreen)
             DrawUnit(batch, 13, 775 - CInt(172 * Progress(t, 0, 2.8)), 448, 138,
-                UnitSpriteAnimation.Move, t, True)
+                UnitSpriteAnimation.Movement, t, True)
             Exit Sub
         End If
         DrawUnit(batch, 0, 398, 446, 90, UnitSpriteAnimation.Idle, t)
@@ -844,7 +844,7 @@ Friend NotInheritable Class CampaignStoryWindow
         Next
         If briefing Then
             DrawUnit(batch, 18, 938 - CInt(143 * Progress(t, 0, 2)), 467, 107,
-                UnitSpriteAnimation.Move, t, True)
+                UnitSpriteAnimation.Movement, t, True)
             ' The briefing repeats every 3.8 seconds: attack pose from 1.8 to 2.3 seconds, and a
             ' three-segment beam from 1.95 to 2.33 seconds whose middle points jitter up to 12
             ' units.
@@ -905,7 +905,7 @@ Friend NotInheritable Class CampaignStoryWindow
         ' In the debrief, the unit and three boats share one 5.6 second journey, so they keep
         ' their spacing while moving right.
         Dim journey = Progress(t, 0, 5.6)
-        DrawUnit(batch, 23, 448 + CInt(395 * journey), 466, 130, UnitSpriteAnimation.Move, t)
+        DrawUnit(batch, 23, 448 + CInt(395 * journey), 466, 130, UnitSpriteAnimation.Movement, t)
         For i = 0 To 2
             FishingBoat(batch, 252 - 117 * i + CInt(363 * journey), 476 + 14 * i, t + i)
         Next
@@ -974,7 +974,7 @@ Friend NotInheritable Class CampaignStoryWindow
             End If
         Next
         If briefing Then
-            DrawUnit(batch, 29, 878 - CInt(344 * Progress(t, 0, 5)), 507, 142, UnitSpriteAnimation.Move, t, True)
+            DrawUnit(batch, 29, 878 - CInt(344 * Progress(t, 0, 5)), 507, 142, UnitSpriteAnimation.Movement, t, True)
             Exit Sub
         End If
         ' Debrief: three boats drift right together from 2.4 seconds, the farther ones by less,

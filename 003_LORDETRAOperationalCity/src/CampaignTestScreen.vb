@@ -32,7 +32,7 @@ Friend NotInheritable Class CampaignTestScreen
     Protected Overrides Sub HandleKey(input As InputEvent)
         ' Ignoring repeats means that holding Escape issues one screen request rather than a
         ' stream of them.
-        If input.Kind = InputEventKind.KeyDown AndAlso input.Key = InputKey.Escape AndAlso Not input.IsRepeat Then
+        If input.Kind = InputEventKind.KeyPressed AndAlso input.Key = InputKey.Escape AndAlso Not input.IsRepeat Then
             ui.RequestScreen(menu)
         End If
     End Sub

@@ -379,15 +379,15 @@ Friend NotInheritable Class CombatReportWindow
                 artillery = True
             End If
         Next
-        If machine Then sounds.Play(ActionSound.MachineAttack)
-        If artillery Then sounds.Play(ActionSound.ArtilleryFire)
-        If infantry Then sounds.Play(ActionSound.RifleAttack)
-        If boulder Then sounds.Play(ActionSound.HeavyImpact)
+        If machine Then sounds.Play(ActionSound.Servo)
+        If artillery Then sounds.Play(ActionSound.Firework)
+        If infantry Then sounds.Play(ActionSound.Rifle)
+        If boulder Then sounds.Play(ActionSound.BoulderImpact)
     End Sub
 
     Public Overrides Function ShouldDismiss(input As InputEvent) As Boolean
         If input.Kind = InputEventKind.None Then Return False
-        If input.Kind = InputEventKind.Wheel Then
+        If input.Kind = InputEventKind.MouseWheel Then
             ' The scroll limit comes from the longer of the two ledgers, since both columns
             ' share one offset.
             Dim maximum = Math.Max(LedgerLength(outgoing),
@@ -430,7 +430,7 @@ Friend NotInheritable Class CombatReportWindow
            report.DefenderGround.Terrain <> TerrainKind.Sea AndAlso
            report.Rolls.Any(Function(r) r.ForestHexes > 0) Then
             batch.DrawSprite(TerrainArt.TreeSprite(0), Box(448, 124, 62, 92))
-            batch.DrawSprite(TerrainArt.PlantSprite(PlantKind.Forest, 0),
+            batch.DrawSprite(TerrainArt.PlantSprite(PlantKind.Tree, 0),
                              Box(492, 165, 39, 56))
         End If
 
@@ -510,7 +510,7 @@ Friend NotInheritable Class CombatReportWindow
         Dim half = Box(If(left, 10, 500), 85, 490, 248)
         batch.PushClip(half)
         OrderPopupWindow.DrawLandscape(batch, ground.Terrain, stage)
-        If ground.Site <> FlagSite.None Then
+        If ground.Site <> FlagSite.Field Then
             Dim b = Box(If(left, 27, 783), 103, 190, 151)
             ' The building is drawn twice into the same box, first with the last argument
             ' False and then with True.
@@ -529,9 +529,9 @@ Friend NotInheritable Class CombatReportWindow
         ' Road ground gets no caption.
         If ground.Terrain = TerrainKind.Road Then Return
         Dim text = TerrainArt.DisplayName(ground.Terrain)
-        If ground.Site = FlagSite.FlammableCache Then text &= "  /  Supply base"
+        If ground.Site = FlagSite.SupplyBase Then text &= "  /  Supply base"
         If ground.Site = FlagSite.Village Then
-            text &= $"  /  {If(ground.Village <> VillageIdentity.None, ground.Village.ToString(), "Village")}"
+            text &= $"  /  {If(ground.Village <> VillageIdentity.Unnamed, ground.Village.ToString(), "Village")}"
         End If
         ' The width is estimated at 9 units per monospace character; the right-hand caption is
         ' aligned to end at 983.
@@ -620,7 +620,7 @@ Friend NotInheritable Class CombatReportWindow
                 art = f.Rider.Art
             End If
         End If
-        Dim pose = If(fireTime >= -0.19, UnitSpriteAnimation.Attacking,
+        Dim pose = If(fireTime >= -0.19, UnitSpriteAnimation.Attack,
                       UnitSpriteAnimation.Idle)
         Dim frameCount = Math.Max(1, frames(
             UnitArt.GetSpriteId(art, pose, 0), 4))
@@ -835,7 +835,7 @@ Friend NotInheritable Class CombatReportWindow
         ' its end while the other keeps scrolling.
         Dim offset = Math.Min(Math.Max(0, LedgerLength(lines) - ledgerHeight), LedgerOffset())
         batch.PushClip(Box(x, 399, 474, ledgerHeight))
-        For Each line In lines
+        For Each line As RollLine In lines
             ' Lines are stored in increasing Top order, so the loop can skip lines above the
             ' view and stop at the first line below it.
             If line.Top + line.Height <= offset Then Continue For

@@ -194,7 +194,7 @@ Friend NotInheritable Class FlagCaptureWindow
         Me.phase = phase
         Dim flag = capture.Flag
         Select Case flag.Site
-            Case FlagSite.Base : heading = "BASE CAPTURED!"
+            Case FlagSite.SupplyBase : heading = "BASE CAPTURED!"
             Case FlagSite.Village : heading = "VILLAGE CAPTURED!"
             Case Else : heading = "FLAG CAPTURED!"
         End Select
@@ -347,9 +347,9 @@ Friend NotInheritable Class FlagCaptureWindow
                 ' four walk frames at five per second.
                 Dim sprite = If(dwarf, 122 + actor, 116)
                 If marid Then sprite = UnitArt.GetSpriteId(
-                    12, UnitSpriteAnimation.AdventureIdle, actor)
+                    12, UnitSpriteAnimation.Idle, actor)
                 If cat Then sprite = UnitArt.GetSpriteId(
-                    17, UnitSpriteAnimation.AdventureWalk,
+                    17, UnitSpriteAnimation.Movement,
                     CInt(seconds * 5.0R + actor) Mod 4)
                 batch.DrawSprite(sprite, Box(left, footY - width - hop,
                                               width, width))

@@ -218,7 +218,7 @@ Friend NotInheritable Class GameplayPanelPart
                 batch.DrawSprite(HexMapView.BuildingArt(flag, False), buildingRect)
                 batch.DrawSprite(HexMapView.BuildingArt(flag, True), buildingRect)
             End If
-            If terrain = TerrainKind.Forest Then batch.DrawSprite(TerrainArt.PlantSprite(PlantKind.Forest, 0), PanelRect(bounds, scale, 48, 81, 54, 76))
+            If terrain = TerrainKind.Forest Then batch.DrawSprite(TerrainArt.PlantSprite(PlantKind.Tree, 0), PanelRect(bounds, scale, 48, 81, 54, 76))
         End If
         DrawLine(batch, bounds, scale, 57, $"SELECTED HEX   ({cell.X}, {cell.Y})", 12, TurnColor, 154)
         DrawLine(batch, bounds, scale, 73, If(visibility = PlayerHexVisibility.Unexplored, "Unexplored", TerrainArt.DisplayName(terrain)), 23, DetailColor, 153)
@@ -239,11 +239,11 @@ Friend NotInheritable Class GameplayPanelPart
         End If
         Dim visibilityText As String
         Select Case visibility
-            Case PlayerHexVisibility.Visible
+            Case PlayerHexVisibility.UnitsVisible
                 visibilityText = "In sight · Units detectable"
-            Case PlayerHexVisibility.VisibleHidden
+            Case PlayerHexVisibility.TerrainVisible
                 visibilityText = "In sight · Terrain only"
-            Case PlayerHexVisibility.Remembered
+            Case PlayerHexVisibility.Explored
                 visibilityText = "Fog of war · Last surveyed terrain"
             ' This covers Unexplored and any other visibility value.
             Case Else

@@ -65,7 +65,7 @@ Friend NotInheritable Class HexFogView
         Optional daylightTint As Color = Nothing)
 
         Dim visibility = map.GetHexVisibility(column, row)
-        If visibility = PlayerHexVisibility.Undiscovered Then
+        If visibility = PlayerHexVisibility.Unexplored Then
             Return
         End If
 
@@ -75,7 +75,7 @@ Friend NotInheritable Class HexFogView
         Dim parity = row And 1
         Dim shroud As Integer
         ' Undiscovered hexes returned above, so the centre can add fog but never shroud.
-        Dim fog As Integer = If(visibility = PlayerHexVisibility.Undrawn, 1, 0)
+        Dim fog As Integer = If(visibility = PlayerHexVisibility.Explored, 1, 0)
         AddNeighbor(column + parity - 1, row - 1, 1, shroud, fog)
         AddNeighbor(column + parity, row - 1, 2, shroud, fog)
         AddNeighbor(column + 1, row, 3, shroud, fog)
@@ -108,7 +108,7 @@ Friend NotInheritable Class HexFogView
         row As Integer)
 
         ' Only Discovered hexes get a badge; undrawn and undiscovered ones show none.
-        If map.GetHexVisibility(column, row) <> PlayerHexVisibility.Discovered Then
+        If map.GetHexVisibility(column, row) <> PlayerHexVisibility.Explored Then
             Return
         End If
 
@@ -128,9 +128,9 @@ Friend NotInheritable Class HexFogView
         End If
 
         Select Case map.GetHexVisibility(column, row)
-            Case PlayerHexVisibility.Undiscovered
+            Case PlayerHexVisibility.Unexplored
                 shroud = shroud Or (1 << index)
-            Case PlayerHexVisibility.Undrawn
+            Case PlayerHexVisibility.Explored
                 fog = fog Or (1 << index)
         End Select
     End Sub

@@ -584,7 +584,7 @@ Partial Friend NotInheritable Class HexMapView
         ' Movement takes precedence over firing. A firing pose counts if the animation reports
         ' it for the figure's own id or for its mount id.
         If member.Unit.IsMoving Then
-            pose = UnitSpriteAnimation.Move
+            pose = UnitSpriteAnimation.Movement
         ElseIf animation IsNot Nothing AndAlso
                (animation.TryGetFiringPose(member.Unit.Id, member.Id, facesLeft) OrElse
                 (member.MountId.HasValue AndAlso animation.TryGetFiringPose(member.Unit.Id, member.MountId.Value, facesLeft))) Then
@@ -595,7 +595,7 @@ Partial Friend NotInheritable Class HexMapView
         Dim frameCount = animationFrameCount(UnitArt.GetSpriteId(member.SpriteSetId, pose, 0), 4)
         Dim frame As Integer
         Select Case pose
-            Case UnitSpriteAnimation.Move
+            Case UnitSpriteAnimation.Movement
                 ' IsMoving is set only by PlaceUnits when the animation supplied a movement
                 ' centre, so animation is not Nothing on the Move and Attack branches.
                 frame = animation.MovementFrame(frameCount)
@@ -711,22 +711,22 @@ Partial Friend NotInheritable Class HexMapView
                 Dim lift = Projection.CenterLift(column, row, geometry)
                 Dim tile = New Rectangle(left, rowTop - lift, geometry.Size, geometry.Size)
                 Dim visibility = preparedMap.GetHexVisibility(column, row)
-                If visibility = PlayerHexVisibility.Unknown Then Continue For
+                If visibility = PlayerHexVisibility.Unexplored Then Continue For
                 ' Visible tiles are recorded with their screen rectangle for the fog unit
                 ' markers drawn after the landscape.
-                If visibility = PlayerHexVisibility.Visible Then uncertainUnitTiles.Add(New TilePlacement(column, row, tile))
+                If visibility = PlayerHexVisibility.UnitsVisible Then uncertainUnitTiles.Add(New TilePlacement(column, row, tile))
 
                 Dim cellTerrain = preparedMap.TerrainAt(column, row)
-                Dim groundId = TerrainArt.TileSprite(geometry.Level, TerrainKind.Ground)
+                Dim groundId = TerrainArt.TileSprite(geometry.Level, TerrainKind.Plains)
                 If hasRelief Then groundId = TerrainArt.PrismGroundSprite(geometry.Level, preparedMap.GroundElevationAt(column, row).Value)
                 ' Low dirt bordering sea is treated as beach, as sand is.
-                Dim beach = cellTerrain = TerrainKind.Sand OrElse (cellTerrain = TerrainKind.Dirt AndAlso beachEdges(column, row) <> 0)
-                Dim baseId = If(beach, TerrainArt.TileSprite(geometry.Level, TerrainKind.Sand),
+                Dim beach = cellTerrain = TerrainKind.Beach OrElse (cellTerrain = TerrainKind.Road AndAlso beachEdges(column, row) <> 0)
+                Dim baseId = If(beach, TerrainArt.TileSprite(geometry.Level, TerrainKind.Beach),
                                 If(cellTerrain = TerrainKind.Sea, TerrainArt.TileSprite(geometry.Level, cellTerrain), groundId))
                 ' A blend sprite replaces the base where beach meets ordinary land. Mud then
                 ' swaps whichever base was chosen for its crushed variant.
                 If sandGrassEdges(column, row) <> 0 Then baseId = TerrainArt.BeachBlendSprite(geometry.Level, groundId, beach, sandGrassEdges(column, row))
-                If cellTerrain = TerrainKind.Mud Then baseId = TerrainArt.CrushedGroundSprite(baseId)
+                If cellTerrain = TerrainKind.CrushedForest Then baseId = TerrainArt.CrushedGroundSprite(baseId)
                 Dim waterId As Integer? = Nothing
                 If cellTerrain = TerrainKind.Sea OrElse (beach AndAlso beachEdges(column, row) <> 0) Then waterId = TerrainArt.WaterSprite(beachEdges(column, row))
                 Dim shape = Projection.PrismAt(column, row)
@@ -743,7 +743,7 @@ Partial Friend NotInheritable Class HexMapView
                 ' Patches avoid blend edges if any exist, otherwise sea-facing edges:
                 ' beachEdges 3 (edges 0 and 1) leaves 63 And Not 3 = 60.
                 Dim grassAvoidance = If(sandGrassEdges(column, row) <> 0, sandGrassEdges(column, row), 63 And (Not beachEdges(column, row)))
-                Dim patchId = TerrainArt.GrassPatchSprite(If(beach, TerrainKind.Sand, cellTerrain), column, row,
+                Dim patchId = TerrainArt.GrassPatchSprite(If(beach, TerrainKind.Beach, cellTerrain), column, row,
                                                           preparedMap.LandscapeSeed, grassAvoidance)
                 If patchId >= 0 Then batch.DrawPrismSprite(patchId, tile, shape)
                 ' A bank uses the shore code of the sea neighbour's opposite edge, which is
@@ -781,7 +781,7 @@ Partial Friend NotInheritable Class HexMapView
                     DrawCliffGrass(batch, column, row, tile, geometry, shape)
                 End If
                 ' Wildlife appears only on Visible or better hexes and only in daytime.
-                If visibility >= PlayerHexVisibility.Visible AndAlso Not DayCycle.IsNight(data.Phase) Then _
+                If visibility >= PlayerHexVisibility.UnitsVisible AndAlso Not DayCycle.IsNight(data.Phase) Then _
                     PlaceWildlife(column, row, cellTerrain, tile, geometry, idleSeconds)
                 fog.DrawHex(batch, geometry, tile, column, row, shape, DaylightArt.Tint(data.Phase))
             Next
@@ -828,7 +828,7 @@ Partial Friend NotInheritable Class HexMapView
             ' for each mouth and mask pair.
             If mouth >= 0 Then Return 1074806926 + mouth * 64 + riverMask
         End If
-        If kind = TerrainKind.Dirt Then Return TerrainArt.DirtRoadSprite(roadLinks And roadMask, column, row)
+        If kind = TerrainKind.Road Then Return TerrainArt.DirtRoadSprite(roadLinks And roadMask, column, row)
         Return TerrainArt.RouteSprite(kind, riverMask, roadLinks And roadMask)
     End Function
 
@@ -882,7 +882,7 @@ Partial Friend NotInheritable Class HexMapView
                 If Not elevation.HasValue Then Continue For
                 Dim cellTerrain = preparedMap.TerrainAt(column, row)
                 If cellTerrain = TerrainKind.Sea Then seaPaint(column, row) = PrepareSeaPaint(column, row)
-                If cellTerrain <> TerrainKind.Sea AndAlso cellTerrain <> TerrainKind.Sand Then
+                If cellTerrain <> TerrainKind.Sea AndAlso cellTerrain <> TerrainKind.Beach Then
                     For edge = 0 To 5
                         If preparedMap.EdgeAt(column, row, edge) <> TerrainEdgeKind.Cliff Then Continue For
                         Dim neighbor = TerrainArt.NeighborAcrossEdge(column, row, edge)
@@ -899,8 +899,8 @@ Partial Friend NotInheritable Class HexMapView
                 ' Banks arise only on elevation-1 ground, farm, mud or dirt facing sea. Each
                 ' one also marks the matching opposite edge of the sea hex as rocky.
                 If elevation.Value = 1 AndAlso
-                   (cellTerrain = TerrainKind.Ground OrElse cellTerrain = TerrainKind.Farm OrElse
-                    cellTerrain = TerrainKind.Mud OrElse cellTerrain = TerrainKind.Dirt) Then
+                   (cellTerrain = TerrainKind.Plains OrElse cellTerrain = TerrainKind.Forest OrElse
+                    cellTerrain = TerrainKind.CrushedForest OrElse cellTerrain = TerrainKind.Road) Then
                     For edge = 0 To 5
                         Dim neighbor = TerrainArt.NeighborAcrossEdge(column, row, edge)
                         If neighbor.X >= 0 AndAlso neighbor.Y >= 0 AndAlso
@@ -917,7 +917,7 @@ Partial Friend NotInheritable Class HexMapView
                     routeArt(column, row) = RouteArtwork(column, row, cellTerrain, preparedMap.Width, preparedMap.Height,
                                                          AddressOf preparedMap.TerrainAt, preparedMap.RoadMask(column, row))
                 End If
-                If cellTerrain = TerrainKind.Sand OrElse (cellTerrain = TerrainKind.Dirt AndAlso elevation.Value = 0) Then
+                If cellTerrain = TerrainKind.Beach OrElse (cellTerrain = TerrainKind.Road AndAlso elevation.Value = 0) Then
                     For edge = 0 To 5
                         Dim neighbor = TerrainArt.NeighborAcrossEdge(column, row, edge)
                         If neighbor.X >= 0 AndAlso neighbor.X < preparedMap.Width AndAlso
@@ -933,13 +933,13 @@ Partial Friend NotInheritable Class HexMapView
         ' mud or dirt that is not itself a beach, and it is mirrored onto that neighbour.
         For row = 0 To preparedMap.Height - 1
             For column = 0 To preparedMap.Width - 1
-                If preparedMap.TerrainAt(column, row) <> TerrainKind.Sand AndAlso beachEdges(column, row) = 0 Then Continue For
+                If preparedMap.TerrainAt(column, row) <> TerrainKind.Beach AndAlso beachEdges(column, row) = 0 Then Continue For
                 For edge = 0 To 5
                     Dim neighbor = TerrainArt.NeighborAcrossEdge(column, row, edge)
                     If neighbor.X < 0 OrElse neighbor.X >= preparedMap.Width OrElse
                        neighbor.Y < 0 OrElse neighbor.Y >= preparedMap.Height Then Continue For
                     Select Case preparedMap.TerrainAt(neighbor.X, neighbor.Y)
-                        Case TerrainKind.Ground, TerrainKind.Farm, TerrainKind.Mud, TerrainKind.Dirt
+                        Case TerrainKind.Plains, TerrainKind.Forest, TerrainKind.CrushedForest, TerrainKind.Road
                         Case Else
                             Continue For
                     End Select
@@ -964,7 +964,7 @@ Partial Friend NotInheritable Class HexMapView
             Dim rowOffset = PlayerMapView.RowOffset(row, geometry)
             For column = 0 To map.Width - 1
                 Dim visibility = map.GetHexVisibility(column, row)
-                If visibility = PlayerHexVisibility.Unknown Then Continue For
+                If visibility = PlayerHexVisibility.Unexplored Then Continue For
                 Dim tileX = column * geometry.Size + rowOffset
                 For index = 0 To map.PlantCountAt(column, row) - 1
                     Dim plant = map.PlantAt(column, row, index)
@@ -973,7 +973,7 @@ Partial Friend NotInheritable Class HexMapView
                         tileX + plant.Position.X,
                         unliftedY - CInt(Math.Round(Projection.LiftAt(column, row, plant.Position.X, plant.Position.Y))))
                     plants.Add((New PlantPlacement(floatingPosition, plant.Kind, plant.Phase),
-                                visibility = PlayerHexVisibility.Fogged))
+                                visibility = PlayerHexVisibility.Explored))
                 Next
             Next
         Next
@@ -1002,7 +1002,7 @@ Partial Friend NotInheritable Class HexMapView
                               individuals As List(Of IndividualPlacement),
                               selectedUnitId As Integer,
                               targetHex As Point?)
-        Dim plantExtent = geometry.ScalePixels(TerrainArt.PlantHeight(PlantKind.Palm))
+        Dim plantExtent = geometry.ScalePixels(TerrainArt.PlantHeight(PlantKind.Tree))
         Dim plantSprites(2) As Integer
         For index = 0 To plantSprites.Length - 1
             ' Holds each plant kind's animation frame count, indexed by kind.
@@ -1324,7 +1324,7 @@ Partial Friend NotInheritable Class HexMapView
                     neighborDepths(edge) = -preparedMap.SeaDepthAt(neighbor.X, neighbor.Y)
                     shallowest = Math.Min(shallowest, neighborDepths(edge))
                     deepest = Math.Max(deepest, neighborDepths(edge))
-                Case TerrainKind.Lake
+                Case TerrainKind.Unknown
                 Case Else
                     If Not TerrainArt.RiverChannel(preparedMap.TerrainAt(neighbor.X, neighbor.Y)) Then shore = shore Or (1 << edge)
             End Select
@@ -1387,7 +1387,7 @@ Partial Friend NotInheritable Class HexMapView
     Private Sub PlaceWildlife(column As Integer, row As Integer, cellTerrain As TerrainKind, tile As Rectangle, geometry As HexTileGeometry, seconds As Double)
         If geometry.Size < 32 Then Return
         Dim aquatic = cellTerrain = TerrainKind.Sea OrElse cellTerrain = TerrainKind.River
-        If Not aquatic AndAlso cellTerrain <> TerrainKind.Ground AndAlso cellTerrain <> TerrainKind.Farm Then Return
+        If Not aquatic AndAlso cellTerrain <> TerrainKind.Plains AndAlso cellTerrain <> TerrainKind.Forest Then Return
         Dim cell = New Point(column, row)
         If buildings.ContainsKey(cell) Then Return
 
@@ -1402,15 +1402,15 @@ Partial Friend NotInheritable Class HexMapView
         End If
         If hash Mod 7 <> 0 Then Return
 
-        Dim kind = If((hash And 64) = 0, WildlifeKind.Mouse, WildlifeKind.Bird)
-        If cellTerrain = TerrainKind.Farm AndAlso (hash And 128) = 0 Then kind = WildlifeKind.Fox
+        Dim kind = If((hash And 64) = 0, WildlifeKind.Rabbit, WildlifeKind.Songbird)
+        If cellTerrain = TerrainKind.Forest AndAlso (hash And 128) = 0 Then kind = WildlifeKind.Butterfly
         Dim visitSeconds = seconds + (hash Mod 997) * 0.11
         ' Each animal returns every 13 to 21 seconds and shows only for the first 3.2, 5.8 or
         ' 6.7 seconds of the period, by kind. Its travel direction flips between periods with
         ' parity.
         Dim period = 13 + ((hash >> 7) Mod 9)
         Dim visitProgress = (visitSeconds Mod period)
-        Dim highDuration = If(kind = WildlifeKind.Fox, 3.2, If(kind = WildlifeKind.Bird, 5.8, 6.7))
+        Dim highDuration = If(kind = WildlifeKind.Butterfly, 3.2, If(kind = WildlifeKind.Songbird, 5.8, 6.7))
         If visitProgress >= highDuration Then Return
         Dim fromLeft = (CLng(Math.Floor(visitSeconds / period)) + hash) And 1
         Dim travel = visitProgress / highDuration
@@ -1419,12 +1419,12 @@ Partial Friend NotInheritable Class HexMapView
         Dim frame As Integer
         Dim spriteSize As Integer
         Select Case kind
-            Case WildlifeKind.Mouse
+            Case WildlifeKind.Rabbit
                 travelDistance = 37 * travel + 5 * Math.Sin(visitProgress * 3.2)
                 altitude = 6 + 5 * Math.Sin(visitProgress * 2.6) + 2 * Math.Cos(visitProgress * 4.2)
                 frame = CInt(Math.Floor(visitProgress * 9)) Mod 4
                 spriteSize = 13
-            Case WildlifeKind.Bird
+            Case WildlifeKind.Songbird
                 Dim hoverProgress = Math.Max(0.0, Math.Min(3.0, (visitProgress - 1.1) * 1.23))
                 Dim wingPhase = Math.Sin(Math.PI * (hoverProgress Mod 1))
                 travelDistance = 14 * hoverProgress

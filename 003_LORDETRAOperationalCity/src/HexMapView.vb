@@ -82,14 +82,14 @@ Partial Friend NotInheritable Class HexMapView
     ''' </summary>
     Friend Shared Function BuildingArt(site As FlagSite, village As VillageIdentity, regimeId As Integer, front As Boolean) As Integer
         Dim kind As Integer
-        If site = FlagSite.Field Then
+        If site = FlagSite.SupplyBase Then
             Select Case regimeId
                 Case 4 : Return 202 + If(front, 1, 0)
                 Case 3 : Return 200 + If(front, 1, 0)
                 Case 1, 2 : kind = 6 + regimeId - 1
                 Case Else : Return If(front, 117, 114)
             End Select
-        ElseIf village = VillageIdentity.None Then
+        ElseIf village = VillageIdentity.Unnamed Then
             Return If(front, 121, 120)
         Else
             kind = CInt(village) - 1
@@ -150,7 +150,7 @@ Partial Friend NotInheritable Class HexMapView
                 memberX = If(index = 1, 26, 101)
                 rowY = 138
                 diameter = 37
-                If site = FlagSite.CrossingAxis Then
+                If site = FlagSite.Village Then
                     memberX = If(index = 1, 28, 98)
                     rowY = If(index = 1, 121, 125)
                     diameter = 32
@@ -178,7 +178,7 @@ Partial Friend NotInheritable Class HexMapView
                 memberX = 64 + (column Mod 3 - (visibleInColumn - 1) / 2.0) * 33
                 rowY = If(rows = 1, 69, 47 + 51 * depth / Math.Max(1, rows - 1))
                 diameter = 42
-                If site = FlagSite.CrossingAxis Then
+                If site = FlagSite.Village Then
                     memberX = 64 + (column Mod 3 - (visibleInColumn - 1) / 2.0) * 22
                     rowY = If(rows = 1, 137, 121 + 24 * depth / Math.Max(1, rows - 1))
                     diameter = 35
@@ -297,6 +297,6 @@ Partial Friend NotInheritable Class HexMapView
     ''' </summary>
     Private Function FoggedBuilding(flag As VictoryFlagView) As Boolean
         Return flag.HasBuilding AndAlso flag.PlayerId <> data.CurrentPlayerId AndAlso
-               CInt(preparedMap.GetHexVisibility(flag.Position.X, flag.Position.Y)) <= CInt(PlayerHexVisibility.Fogged)
+               CInt(preparedMap.GetHexVisibility(flag.Position.X, flag.Position.Y)) <= CInt(PlayerHexVisibility.Explored)
     End Function
 End Class

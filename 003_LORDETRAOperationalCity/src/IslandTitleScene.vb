@@ -243,7 +243,7 @@ Friend NotInheritable Class MainMenuWindowClass
     ''' Pairs of time into the flock phase and sound; each time must be below FlockDuration to ever
     ''' play.
     ''' </summary>
-    Private Shared ReadOnly calls As (Double, ActionSound)() = {(0.05, ActionSound.OpinionInfantry), (0.45, ActionSound.OpinionDog), (0.85, ActionSound.OpinionCar), (1.4, ActionSound.OpinionBird), (1.82, ActionSound.OpinionBird), (2.4, ActionSound.OpinionInfantry), (2.7, ActionSound.OpinionBird), (3.14, ActionSound.OpinionBird), (3.68, ActionSound.OpinionCar), (4.05, ActionSound.OpinionBird), (4.54, ActionSound.OpinionBird), (5.1, ActionSound.OpinionDog), (5.5, ActionSound.OpinionBird), (5.98, ActionSound.OpinionBird), (6.52, ActionSound.OpinionCar), (7.08, ActionSound.OpinionBird)}
+    Private Shared ReadOnly calls As (Double, ActionSound)() = {(0.05, ActionSound.YesSir), (0.45, ActionSound.Woof), (0.85, ActionSound.Wheels), (1.4, ActionSound.Screech), (1.82, ActionSound.Screech), (2.4, ActionSound.YesSir), (2.7, ActionSound.Screech), (3.14, ActionSound.Screech), (3.68, ActionSound.Wheels), (4.05, ActionSound.Screech), (4.54, ActionSound.Screech), (5.1, ActionSound.Woof), (5.5, ActionSound.Screech), (5.98, ActionSound.Screech), (6.52, ActionSound.Wheels), (7.08, ActionSound.Screech)}
     ''' <summary>
     ''' Unit type ids for each troupe. A troupe holds the stage for TroupeSeconds, and troupes
     ''' repeat in order; the slot index also picks a foot line from stageFeet.
@@ -289,9 +289,9 @@ Friend NotInheritable Class MainMenuWindowClass
         ' types, cycle 2 shows type 5.
         Dim cycle As Long = CLng(Math.Floor(Seconds / FlybyStart))
         If cycle <> CLng(Math.Floor(previous / FlybyStart)) Then unitCard.ShowType(types(CInt((firstCard + cycle) Mod types.Count)))
-        If previous < 0.86 AndAlso Seconds >= 0.86 Then ui.Sounds?.Play(ActionSound.MegaBlast)
-        If previous < FlybyStart AndAlso Seconds >= FlybyStart Then ui.Sounds?.Play(ActionSound.Airplane)
-        If previous < ShoutStart AndAlso Seconds >= ShoutStart Then ui.Sounds?.Play(ActionSound.LoudVoices)
+        If previous < 0.86 AndAlso Seconds >= 0.86 Then ui.Sounds?.Play(ActionSound.TitleBang)
+        If previous < FlybyStart AndAlso Seconds >= FlybyStart Then ui.Sounds?.Play(ActionSound.Wingbeat)
+        If previous < ShoutStart AndAlso Seconds >= ShoutStart Then ui.Sounds?.Play(ActionSound.GuardHurray)
 
         Dim flockSeconds As Double = FlockTime()
         ' The -1 returned before FlockWait and any time past FlockDuration both skip the bird
@@ -416,7 +416,7 @@ Friend NotInheritable Class MainMenuWindowClass
             ' Units play the attack animation for 0.82 s of every 4 s, left-facing ones 2 s out of
             ' step; type 2 never does.
             Dim dancing As Boolean = danceCycle > 0.9 AndAlso danceCycle < 1.72 AndAlso Not position.Item1 = 2
-            Dim animation As UnitSpriteAnimation = If(dancing, UnitSpriteAnimation.Attacking, UnitSpriteAnimation.BouncingStanding)
+            Dim animation As UnitSpriteAnimation = If(dancing, UnitSpriteAnimation.Attack, UnitSpriteAnimation.Idle)
             Dim spriteId As Integer = UnitArt.GetSpriteId(position.Item1, animation, 0)
             Dim frameCount As Integer = Math.Max(1, ui.GetAnimationFrameCount(spriteId, 4))
             ' Frames advance 8 per second, offset by slot so neighbours are out of step.
@@ -504,7 +504,7 @@ Friend NotInheritable Class MainMenuWindowClass
     Private Sub DrawFlock(batch As DrawingBatch, t As Double)
         Dim width As Integer = Bounds.Width, height As Integer = Bounds.Height
         Dim scale As Double = Math.Min(width / 1000.0, height / 610.0)
-        Dim birdSprite As Integer = UnitArt.GetSpriteId(3, UnitSpriteAnimation.BouncingStanding, 0)
+        Dim birdSprite As Integer = UnitArt.GetSpriteId(3, UnitSpriteAnimation.Idle, 0)
         Dim frames As Integer = Math.Max(1, ui.GetAnimationFrameCount(birdSprite, 4))
         For bird = 0 To 8
             Dim rank As Integer = (bird + 1) \ 2, side As Integer = If(bird Mod 2 = 0, -1, 1)
@@ -514,7 +514,7 @@ Friend NotInheritable Class MainMenuWindowClass
             ' than their partners.
             Dim size As Integer = CInt((64 - rank * 4 + side * 3) * scale * 0.78)
             Dim frame As Integer = CInt(Math.Floor(t * 6 + bird * 0.68)) Mod frames
-            batch.DrawSprite(UnitArt.GetSpriteId(3, UnitSpriteAnimation.BouncingStanding, frame), New Rectangle(CInt(x * width) - size \ 2, CInt(y * height) - size \ 2, size, size))
+            batch.DrawSprite(UnitArt.GetSpriteId(3, UnitSpriteAnimation.Idle, frame), New Rectangle(CInt(x * width) - size \ 2, CInt(y * height) - size \ 2, size, size))
         Next
     End Sub
 

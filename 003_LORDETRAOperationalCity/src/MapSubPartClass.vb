@@ -133,17 +133,17 @@ Friend NotInheritable Class MapSubPartClass
     Public Overrides Function HandlePointer(input As InputEvent) As Boolean
         ' Every path returns False, so no pointer event is reported as consumed.
         Select Case input.Kind
-            Case InputEventKind.Pressed
+            Case InputEventKind.MousePressed
                 ' A press takes no action of its own; it opens a gesture, which
                 ' becomes a drag if the pointer travels or else a click.
                 If pressLocation.HasValue OrElse displayedLayout Is Nothing OrElse Not displayedLayout.Viewport.Contains(input.Position) Then Return False
                 pressLocation = input.Position
                 pressButton = input.Button
                 dragged = False
-            Case InputEventKind.Moved
+            Case InputEventKind.MouseMoved
                 ' UpdateGesture returns at once when no gesture is open.
                 UpdateGesture(input.Position)
-            Case InputEventKind.Released
+            Case InputEventKind.MouseReleased
                 ' A release must match the press that opened the gesture and the
                 ' button that held it.
                 If Not pressLocation.HasValue OrElse input.Button <> pressButton Then Return False
@@ -160,14 +160,14 @@ Friend NotInheritable Class MapSubPartClass
                 If wasDrag Then
                     ' Only a primary drag began a camera drag, so only it ends one; a secondary
                     ' drag ends with no click at all.
-                    If wasButton = MouseButton.Primary Then camera.EndDrag(input.Position)
+                    If wasButton = MouseButton.Left Then camera.EndDrag(input.Position)
                     Return False
                 End If
                 Dim cell As Point = Nothing, badge As Integer = Nothing
                 If TryPickHex(input.Position, cell, badge) Then
                     ' A secondary release targets the hex; any other clicks it.
-                    If wasButton = MouseButton.Secondary Then hexTargeted(cell) Else hexClicked(cell, badge)
-                ElseIf wasButton = MouseButton.Primary Then
+                    If wasButton = MouseButton.Right Then hexTargeted(cell) Else hexClicked(cell, badge)
+                ElseIf wasButton = MouseButton.Left Then
                     ' A primary release off any hex still clicks the map, with no hex.
                     If displayedLayout.Viewport.Contains(input.Position) Then hexClicked(Nothing, Nothing)
                 End If
@@ -189,9 +189,9 @@ Friend NotInheritable Class MapSubPartClass
             dragged = True
             ' The drag is anchored at the press point, not the current one, so the travel below
             ' the threshold is still panned.
-            If pressButton = MouseButton.Primary Then camera.BeginDrag(pressLocation.Value)
+            If pressButton = MouseButton.Left Then camera.BeginDrag(pressLocation.Value)
         End If
-        If pressButton = MouseButton.Primary Then camera.MoveDrag(location)
+        If pressButton = MouseButton.Left Then camera.MoveDrag(location)
     End Sub
 
 

@@ -17,9 +17,9 @@ Friend NotInheritable Class NewTurnScreenClass
         PhaseSeconds = If(play Is Nothing, 0.0, play.PhaseSeconds)
         ' Faction 2 gets TurnBegin2, faction 4 gets TurnBegin3 just below, and any other faction
         ' gets TurnBegin1.
-        Announcement = If(data.CurrentFactionId = 2, ActionSound.TurnBegin2, ActionSound.TurnBegin1)
+        Announcement = If(data.CurrentFactionId = 2, ActionSound.PackNewTurn, ActionSound.GuardNewTurn)
         If data.CurrentFactionId = 4 Then
-            Announcement = ActionSound.TurnBegin3
+            Announcement = ActionSound.UnionSignal
         End If
         ' Without an engine the count-up starts with no sounds.
         Treasury.Start(data.Income, If(ui Is Nothing, Nothing, ui.Sounds))
@@ -61,7 +61,7 @@ Friend NotInheritable Class NewTurnScreenClass
     ''' the keyboard selection first. </summary>
     Protected Overrides Sub HandleKey(input As InputEvent)
         ' Key-up events and auto-repeats are ignored.
-        If input.Kind <> InputEventKind.KeyDown OrElse input.IsRepeat Then Return
+        If input.Kind <> InputEventKind.KeyPressed OrElse input.IsRepeat Then Return
         Select Case input.Key
             Case InputKey.PageUp, InputKey.PageDown, InputKey.NumPad5
                 ' PageDown passes True as the first argument; PageUp and NumPad5 pass False.

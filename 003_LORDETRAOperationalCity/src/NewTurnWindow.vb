@@ -60,7 +60,7 @@ Friend NotInheritable Class NewTurnWindow
 
         ' The faction checks below run after this line and replace the announcement-based
         ' greeting.
-        greeting = If(screen.Announcement = ActionSound.AnnouncementDispatch, "New turn.", "Woof woof, new turn!")
+        greeting = If(screen.Announcement = ActionSound.GuardNewTurn, "New turn.", "Woof woof, new turn!")
         If data.CurrentFactionId = 3 Then greeting = "Riders, saddle up!"
         If data.CurrentFactionId = 4 Then greeting = "Shift bell. All circuits on duty."
         AddSubPart(advance)

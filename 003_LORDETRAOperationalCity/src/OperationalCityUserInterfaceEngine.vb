@@ -88,7 +88,7 @@ Public NotInheritable Class OperationalCityUserInterfaceEngine
         Me.Sounds = sounds
         ' The flow begins at the main menu with menu music.
         activeScreen = New MainMenuScreenClass(Me)
-        sounds?.SetMusic(TurnMusic.MainMenu)
+        sounds?.SetMusic(TurnMusic.IslandOverture)
     End Sub
 
     Friend Sub RequestMainMenu()
@@ -314,14 +314,14 @@ Public NotInheritable Class OperationalCityUserInterfaceEngine
                 ' While the prompt is open, key events are withheld from the screen and only a
                 ' fresh Escape press answers Cancel. Mouse and other events still reach the
                 ' screen, which now holds the prompt window.
-                If inputEvent.Kind = InputEventKind.KeyDown OrElse inputEvent.Kind = InputEventKind.KeyUp Then
-                    If inputEvent.Kind = InputEventKind.KeyDown AndAlso Not inputEvent.IsRepeat AndAlso inputEvent.Key = InputKey.Escape Then AnswerMainMenu(False)
+                If inputEvent.Kind = InputEventKind.KeyPressed OrElse inputEvent.Kind = InputEventKind.KeyReleased Then
+                    If inputEvent.Kind = InputEventKind.KeyPressed AndAlso Not inputEvent.IsRepeat AndAlso inputEvent.Key = InputKey.Escape Then AnswerMainMenu(False)
                 Else : activeScreen.HandleInput(inputEvent)
                 End If
 
                 If pendingRequest <> ScreenRequest.None Then Exit For
 
-            ElseIf TypeOf activeScreen Is NewTurnScreenClass AndAlso inputEvent.Kind = InputEventKind.KeyDown Then
+            ElseIf TypeOf activeScreen Is NewTurnScreenClass AndAlso inputEvent.Kind = InputEventKind.KeyPressed Then
 
                 activeScreen.HandleInput(inputEvent)
                 If pendingRequest <> ScreenRequest.None Then Exit For
@@ -333,11 +333,11 @@ Public NotInheritable Class OperationalCityUserInterfaceEngine
                 If playScreen.HandleOrderPopupInput(inputEvent) Then Exit For
 
             Else
-                If TypeOf activeScreen Is RulesScreenClass AndAlso inputEvent.Kind = InputEventKind.Wheel Then
+                If TypeOf activeScreen Is RulesScreenClass AndAlso inputEvent.Kind = InputEventKind.MouseWheel Then
                     DirectCast(activeScreen, RulesScreenClass).Wheel(inputEvent.WheelDelta)
-                ElseIf inputEvent.Kind = InputEventKind.KeyDown AndAlso inputEvent.Key = InputKey.Escape AndAlso playScreen Is Nothing AndAlso Not (TypeOf activeScreen Is RulesScreenClass OrElse TypeOf activeScreen Is ProceduralSetupScreen OrElse TypeOf activeScreen Is CampaignTestScreen OrElse TypeOf activeScreen Is CampaignStoryScreen) Then
+                ElseIf inputEvent.Kind = InputEventKind.KeyPressed AndAlso inputEvent.Key = InputKey.Escape AndAlso playScreen Is Nothing AndAlso Not (TypeOf activeScreen Is RulesScreenClass OrElse TypeOf activeScreen Is ProceduralSetupScreen OrElse TypeOf activeScreen Is CampaignTestScreen OrElse TypeOf activeScreen Is CampaignStoryScreen) Then
                     If Not inputEvent.IsRepeat Then RequestQuit()
-                ElseIf inputEvent.Kind = InputEventKind.KeyDown AndAlso inputEvent.Key = InputKey.F4 Then
+                ElseIf inputEvent.Kind = InputEventKind.KeyPressed AndAlso inputEvent.Key = InputKey.F4 Then
                     ' F4 only changes the local modeId, for example from the last mode back to
                     ' the first. The change is acted on after input, when the frame returns
                     ' early with the new id instead of drawing.
@@ -345,7 +345,7 @@ Public NotInheritable Class OperationalCityUserInterfaceEngine
                 Else
                     ' The play screen learns of pointer motion before the screen handles that
                     ' same event.
-                    If playScreen IsNot Nothing AndAlso inputEvent.Kind = InputEventKind.MouseMove Then playScreen.PointerMoved(inputEvent.Position)
+                    If playScreen IsNot Nothing AndAlso inputEvent.Kind = InputEventKind.MouseMoved Then playScreen.PointerMoved(inputEvent.Position)
                     activeScreen.HandleInput(inputEvent)
                 End If
 
@@ -417,10 +417,10 @@ Public NotInheritable Class OperationalCityUserInterfaceEngine
             ' setup and campaign test get menu music, a debrief story gets victory music, and
             ' play and recruitment screens supply their own. Anything else is silent, and the
             ' rules screen keeps whatever is already playing.
-            Dim music = If(TypeOf activeScreen Is MainMenuScreenClass OrElse TypeOf activeScreen Is ProceduralSetupScreen, TurnMusic.MainMenu, TurnMusic.Silent)
-            If TypeOf activeScreen Is CampaignTestScreen Then music = TurnMusic.MainMenu
+            Dim music = If(TypeOf activeScreen Is MainMenuScreenClass OrElse TypeOf activeScreen Is ProceduralSetupScreen, TurnMusic.IslandOverture, TurnMusic.Silence)
+            If TypeOf activeScreen Is CampaignTestScreen Then music = TurnMusic.IslandOverture
             Dim story = TryCast(activeScreen, CampaignStoryScreen)
-            If story IsNot Nothing AndAlso story.IsDebrief Then music = TurnMusic.Victory
+            If story IsNot Nothing AndAlso story.IsDebrief Then music = TurnMusic.CampaignVictory
             If newPlay IsNot Nothing Then music = newPlay.Music
             Dim recruitment = TryCast(activeScreen, RecruitmentScreenClass)
             If recruitment IsNot Nothing Then music = recruitment.Music
@@ -489,8 +489,8 @@ Public NotInheritable Class OperationalCityUserInterfaceEngine
                 playScreen.ClearInteraction()
                 If campaignLevel > 0 AndAlso result.WinningPlayerName = result.CurrentPlayerName Then
                     activeScreen = New CampaignStoryScreen(Me, campaignLevel, CampaignStoryStage.Debrief, Nothing, Nothing)
-                    Sounds?.SetMusic(TurnMusic.Victory)
-                Else : activeScreen = New VictoryScreenClass(Me, result) : Sounds?.SetMusic(TurnMusic.Silent)
+                    Sounds?.SetMusic(TurnMusic.CampaignVictory)
+                Else : activeScreen = New VictoryScreenClass(Me, result) : Sounds?.SetMusic(TurnMusic.Silence)
                 End If
 
                 activeScreen.Layout(layoutSize)

@@ -25,16 +25,16 @@ Friend MustInherit Class OrderPopupWindow
     Protected Shared Sub DrawLandscape(batch As DrawingBatch, terrain As Global.LORDETRA.Terrain.TerrainKind, area As Rectangle)
         Dim sprite As Integer
         Select Case terrain
-            Case Global.LORDETRA.Terrain.TerrainKind.Grassland, Global.LORDETRA.Terrain.TerrainKind.Hills, Global.LORDETRA.Terrain.TerrainKind.Forest,
-                 Global.LORDETRA.Terrain.TerrainKind.Dunes, Global.LORDETRA.Terrain.TerrainKind.SaltFlats
+            Case Global.LORDETRA.Terrain.TerrainKind.Plains, Global.LORDETRA.Terrain.TerrainKind.River, Global.LORDETRA.Terrain.TerrainKind.Road,
+                 Global.LORDETRA.Terrain.TerrainKind.Bridge, Global.LORDETRA.Terrain.TerrainKind.DestroyedBridge
                 sprite = 193
-            Case Global.LORDETRA.Terrain.TerrainKind.Mountain
+            Case Global.LORDETRA.Terrain.TerrainKind.Forest
                 sprite = 194
-            Case Global.LORDETRA.Terrain.TerrainKind.Sea
+            Case Global.LORDETRA.Terrain.TerrainKind.CrushedForest
                 sprite = 195
-            Case Global.LORDETRA.Terrain.TerrainKind.DeepSea
+            Case Global.LORDETRA.Terrain.TerrainKind.Beach
                 sprite = 196
-            Case Global.LORDETRA.Terrain.TerrainKind.Oasis
+            Case Global.LORDETRA.Terrain.TerrainKind.Sea
                 sprite = 197
             ' Kinds not listed get the flat fill and return early, so they never reach the overlay
             ' below, whatever their place in the enum.
@@ -44,9 +44,9 @@ Friend MustInherit Class OrderPopupWindow
         End Select
         batch.DrawSprite(sprite, area)
         'Later kinds add a route overlay, stretched to three widths and clipped to the area.
-        If terrain >= Global.LORDETRA.Terrain.TerrainKind.Hills Then
+        If terrain >= Global.LORDETRA.Terrain.TerrainKind.River Then
             Dim sprite2 = Global.LORDETRA.Terrain.TerrainArt.RouteSprite(terrain, 18,
-                If(terrain = Global.LORDETRA.Terrain.TerrainKind.Forest, 18, 9))
+                If(terrain = Global.LORDETRA.Terrain.TerrainKind.Road, 18, 9))
             ' For example, a 40x40 area at (100,100) gives an overlay rectangle at (60,110) sized
             ' 120x40, and the clip keeps only its middle third, a quarter tile lower.
             batch.PushClip(area)
@@ -68,13 +68,13 @@ Friend MustInherit Class OrderPopupWindow
     Public Overridable Function ShouldDismiss(input As InputEvent) As Boolean
         Dim dismiss As Boolean
         Select Case input.Kind
-            Case InputEventKind.KeyPress
+            Case InputEventKind.KeyPressed
                 dismiss = Not input.IsRepeat
-            Case InputEventKind.MousePress
+            Case InputEventKind.MousePressed
                 ' A press alone never dismisses; it only arms the click that the matching release
                 ' completes.
                 pressed = input.Button
-            Case InputEventKind.MouseRelease
+            Case InputEventKind.MouseReleased
                 ' A release with no armed press does not dismiss, for example when its press came
                 ' before a focus change.
                 Dim clicked = pressed <> MouseButton.None AndAlso input.Button = pressed

@@ -161,11 +161,11 @@ Friend NotInheritable Class PassengerPickerWindow
                     k = map.TerrainAt(x, y)
                 ' Every terrain except ocean uses the land base tile; forest adds trees inset by a
                 ' fifth of a tile, and kinds ordered from Trail upward add route art.
-                batch.DrawSprite(TerrainArt.TileSprite(0, If(k = TerrainKind.Ocean, k, TerrainKind.Land)), r1)
+                batch.DrawSprite(TerrainArt.TileSprite(0, If(k = TerrainKind.Sea, k, TerrainKind.Plains)), r1)
                 If k = TerrainKind.Forest Then
                     batch.DrawSprite(TerrainArt.TreeSprite(0), Rectangle.Inflate(r1, -tile \ 5, -tile \ 5))
                 End If
-                If k >= TerrainKind.Trail Then
+                If k >= TerrainKind.River Then
                     Dim route = HexMapView.RouteArtwork(x, y, k, map.Width, map.Height, AddressOf map.TerrainAt, map.RoadMask(x, y))
                     If route <> Nothing Then
                         batch.DrawSprite(route, r1)

@@ -212,7 +212,7 @@ Friend NotInheritable Class PlayScreenClass
     Friend ReadOnly Property Music As TurnMusic
         Get
             Return If(data.CurrentFactionId = 2,
-                      TurnMusic.ArmyAirForceTurn, TurnMusic.NavyTurn)
+                      TurnMusic.PackAnthem, TurnMusic.GuardMarch)
         End Get
     End Property
     ''' <summary>Whether the player is panning the map.</summary>
@@ -393,7 +393,7 @@ Friend NotInheritable Class PlayScreenClass
         If ui.IsComputerTurn Then Return
         ' Cargo keys act only on presses. A release or repeat reaching this point goes on to
         ' the pan check.
-        If input.Kind = InputEventKind.Pressed AndAlso HandleCargoKey(input) Then Return
+        If input.Kind = InputEventKind.KeyPressed AndAlso HandleCargoKey(input) Then Return
         Dim needsRedraw As Boolean
         Select Case input.Key
 
@@ -403,7 +403,7 @@ Friend NotInheritable Class PlayScreenClass
                  InputKey.A, InputKey.D, InputKey.S, InputKey.W
                 ' Pan keys are the only keys that act on release; any release here also ends
                 ' handling.
-                If input.Kind = InputEventKind.Released Then
+                If input.Kind = InputEventKind.KeyReleased Then
                     panKeys.Remove(input.Key)
                 ElseIf Not input.IsRepeat Then
                     panKeys.Add(input.Key)
@@ -417,7 +417,7 @@ Friend NotInheritable Class PlayScreenClass
         ' Keyboard unit shortcuts come first. They obey the same order
         ' rules as the mouse: only units with AP and a possible move or
         ' attack become selectable.
-        If input.Kind <> InputEventKind.Pressed OrElse HandleUnitShortcut(input) Then Return
+        If input.Kind <> InputEventKind.KeyPressed OrElse HandleUnitShortcut(input) Then Return
         Select Case input.Key
 
             ' Either plus key raises the pan speed, the minus key lowers it.
@@ -618,9 +618,9 @@ Friend NotInheritable Class PlayScreenClass
             If flag IsNot Nothing Then
                 orderPopup = New FlagCaptureWindow(flag, data.Phase)
                 Select Case flag.Flag.FactionId
-                    Case 1, 3 : ui.Sounds?.Play(ActionSound.NavalFlagCapture)
-                    Case 2 : ui.Sounds?.Play(ActionSound.ArmyAirForceFlagCapture)
-                    Case 4 : ui.Sounds?.Play(ActionSound.LightVehicleSelected)
+                    Case 1, 3 : ui.Sounds?.Play(ActionSound.GuardHurray)
+                    Case 2 : ui.Sounds?.Play(ActionSound.PackCapture)
+                    Case 4 : ui.Sounds?.Play(ActionSound.Wheels)
                 End Select
             End If
             AddWindow(orderPopup)
@@ -851,13 +851,13 @@ Friend NotInheritable Class PlayScreenClass
                 Dim [type] = UnitArt.BaseSpriteSetId(individual.SpriteSetId)
                 If [type] = 1 OrElse unit.Id <> selectedUnitId Then
                     Select Case [type]
-                        Case 0, 2 : ui.Sounds?.Play(ActionSound.LandUnitSelected)
-                        Case 1 : ui.Sounds?.Play(ActionSound.AirUnitSelected)
-                        Case 3 : ui.Sounds?.Play(ActionSound.SeaUnitSelected)
+                        Case 0, 2 : ui.Sounds?.Play(ActionSound.YesSir)
+                        Case 1 : ui.Sounds?.Play(ActionSound.Wingbeat)
+                        Case 3 : ui.Sounds?.Play(ActionSound.HippoSnort)
                         Case 11
-                            ui.Sounds?.Play(ActionSound.SturmpanzerSelected)
+                            ui.Sounds?.Play(ActionSound.MeBig)
                         Case 17 To 19
-                            ui.Sounds?.Play(ActionSound.LightVehicleSelected)
+                            ui.Sounds?.Play(ActionSound.Wheels)
                     End Select
                 End If
             End If
@@ -1173,13 +1173,13 @@ Friend NotInheritable Class PlayScreenClass
         Select Case preview.Status
             Case PlayerSightStatus.OutOfRange
                 status = $"Outside reconnaissance range ({preview.MaximumRange})"
-            Case PlayerSightStatus.NotEvaluated
+            Case PlayerSightStatus.UnknownTerrain
                 status = "Unknown terrain may obstruct sight"
-            Case PlayerSightStatus.ForestBlocked, PlayerSightStatus.TerrainBlocked
-                status = If(preview.Status = PlayerSightStatus.ForestBlocked, "Forest", "Terrain ridge") & " blocks sight"
+            Case PlayerSightStatus.Blocked, PlayerSightStatus.RidgeBlocked
+                status = If(preview.Status = PlayerSightStatus.Blocked, "Forest", "Terrain ridge") & " blocks sight"
                 If preview.Obstruction.HasValue Then _
                     status &= $" at ({preview.Obstruction.Value.X}, {preview.Obstruction.Value.Y})"
-            Case PlayerSightStatus.Visible
+            Case PlayerSightStatus.UnitsDetectable
                 status = $"Can spot units ({preview.RequiredUnitPoints} needed)"
             Case PlayerSightStatus.TerrainOnly
                 status = $"Terrain only ({preview.RequiredUnitPoints} needed to spot units)"
@@ -1191,15 +1191,15 @@ Friend NotInheritable Class PlayScreenClass
         ' Spotted units are not repeated when this unit already sees them, and terrain
         ' knowledge is mentioned only when this unit's own sight fails.
         Select Case preview.Visibility
-            Case PlayerHexVisibility.SpottedUnits
-                reveal = If(preview.Status = PlayerSightStatus.Visible, "", "  ·  Your side can spot units")
-            Case PlayerHexVisibility.Terrain
-                reveal = If(preview.Status = PlayerSightStatus.ForestBlocked OrElse
-                            preview.Status = PlayerSightStatus.TerrainBlocked OrElse
-                            preview.Status = PlayerSightStatus.NotEvaluated OrElse
+            Case PlayerHexVisibility.UnitsVisible
+                reveal = If(preview.Status = PlayerSightStatus.UnitsDetectable, "", "  ·  Your side can spot units")
+            Case PlayerHexVisibility.TerrainVisible
+                reveal = If(preview.Status = PlayerSightStatus.Blocked OrElse
+                            preview.Status = PlayerSightStatus.RidgeBlocked OrElse
+                            preview.Status = PlayerSightStatus.UnknownTerrain OrElse
                             preview.Status = PlayerSightStatus.OutOfRange,
                             "  ·  Your side sees terrain", "")
-            Case PlayerHexVisibility.Remembered
+            Case PlayerHexVisibility.Explored
                 reveal = "  ·  Target explored earlier"
             Case Else
                 reveal = "  ·  Target unexplored"

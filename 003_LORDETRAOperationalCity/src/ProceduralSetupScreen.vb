@@ -19,7 +19,7 @@ Friend NotInheritable Class ProceduralSetupScreen : Inherits ScreenClass
     Protected Overrides Sub HandleKey(input As InputEvent)
         ' Only a fresh Escape press counts; held-key repeats and any other event kind are
         ' ignored, so one press goes back to the menu once.
-        If input.Kind = InputEventKind.KeyDown AndAlso Not input.IsRepeat AndAlso input.Key = InputKey.Escape Then ui.RequestScreen(menu)
+        If input.Kind = InputEventKind.KeyPressed AndAlso Not input.IsRepeat AndAlso input.Key = InputKey.Escape Then ui.RequestScreen(menu)
     End Sub
 End Class
 
@@ -30,7 +30,7 @@ End Class
 Friend NotInheritable Class ProceduralSetupWindow : Inherits WindowClass
     Private ReadOnly ui As OperationalCityUserInterfaceEngine
     Private ReadOnly menu As ScreenClass
-    Private ReadOnly factions() As GameFaction = {GameFaction.Cole, GameFaction.German}
+    Private ReadOnly factions() As GameFaction = {GameFaction.CityGuard, GameFaction.WildPack}
     ''' <summary>
     ''' Current setting per row in labels order: values(0) indexes sizes (4 gives 32x20), rows 1
     ''' and 2 are percentages, row 5 is cast to MountainAmount and row 6 counts islands.
@@ -204,11 +204,11 @@ Friend NotInheritable Class ProceduralSetupWindow : Inherits WindowClass
         ' The cliff legend appears only when the sketch contains cliffs.
         If sketch.HasCliffs Then batch.FillRectangle(Box(600, 483, 14, 4), Color.FromArgb(102, 77, 56)) : Write(batch, "Cliff", 620, 474, 13, ink)
         For index = 0 To 2
-            Dim kinds() As Terrain.TerrainKind = {Terrain.TerrainKind.Water, Terrain.TerrainKind.Hills, Terrain.TerrainKind.Mountains}
+            Dim kinds() As Terrain.TerrainKind = {Terrain.TerrainKind.Sea, Terrain.TerrainKind.River, Terrain.TerrainKind.Road}
             Dim kind = kinds(index)
             batch.FillRectangle(Box(695 + index * 88, 483, 13, 5), ScenarioMapSketch.TerrainInk(kind)) : Write(batch, kind.ToString(), 714 + index * 88, 474, 13, ink)
         Next
-        DrawLegend(batch, 436, "Base", True) : DrawLegend(batch, 512, "Village", False) : batch.FillRectangle(Box(609, 508, 10, 10), ScenarioMapSketch.TerrainInk(Terrain.TerrainKind.Trees)) : Write(batch, "Forest", 627, 501, 15, ink)
+        DrawLegend(batch, 436, "Base", True) : DrawLegend(batch, 512, "Village", False) : batch.FillRectangle(Box(609, 508, 10, 10), ScenarioMapSketch.TerrainInk(Terrain.TerrainKind.Forest)) : Write(batch, "Forest", 627, 501, 15, ink)
         ' A FlagsToWin of zero means the scenario is won by elimination.
         Write(batch, If(scenario.FlagsToWin = 0, "Elimination victory", $"{scenario.FlagsToWin} flag points to win (80%)"), 723, 501, 15, ink) : batch.FillRectangle(Box(22, 544, 956, 1), Color.FromArgb(85, 111, 113))
         ' Sub-parts draw last, over the panels.
@@ -218,10 +218,10 @@ Friend NotInheritable Class ProceduralSetupWindow : Inherits WindowClass
         Dim x = 22 + side * 484, tint = ProceduralScenarioSettings.SideColor(side + 1) : batch.FillRectangle(Box(x, 83, 472, 112), panel) : batch.FillRectangle(Box(x, 83, 4, 112), tint) : batch.FillRectangle(Box(x + 10, 89, 101, 100), Color.FromArgb(26, 43, 49))
         Dim representative As Integer
         Select Case factions(side)
-            Case GameFaction.Cole : representative = 4
-            Case GameFaction.German : representative = 7
-            Case GameFaction.Ivan : representative = 13
-            Case GameFaction.Tom : representative = 20
+            Case GameFaction.CityGuard : representative = 4
+            Case GameFaction.WildPack : representative = 7
+            Case GameFaction.HippoRiders : representative = 13
+            Case GameFaction.ClockworkUnion : representative = 20
         End Select
         ' The per-side 0.63 s offset keeps the two figures out of step; this time drives both
         ' the frame index at six frames per second and a bob of up to 2 design units from the
@@ -231,7 +231,7 @@ Friend NotInheritable Class ProceduralSetupWindow : Inherits WindowClass
         ' Any of the four moderators may appear on either side. The clock animates them
         ' from their native right-facing art, mirrored for the east side.
         ' The generic unarmed native art rather than any faction livery.
-        Dim state = UnitSpriteAnimation.StandingUnarmed, frames = Math.Max(1, ui.GetAnimationFrameCount(UnitArt.GetSpriteId(representative, state, 0), 4)), frame = CInt(Math.Floor(time * 6)) Mod frames
+        Dim state = UnitSpriteAnimation.Idle, frames = Math.Max(1, ui.GetAnimationFrameCount(UnitArt.GetSpriteId(representative, state, 0), 4)), frame = CInt(Math.Floor(time * 6)) Mod frames
         ' frames is kept at one or more so the frame Mod cannot divide by zero; facing is True
         ' for side 1, which selects the mirrored art.
         batch.FillRectangle(Box(x + 36, 176, 50, 3), Color.FromArgb(15, 27, 31)) : batch.DrawSprite(UnitArt.GetFacingSpriteId(representative, state, frame, facing), Box(x + 9, 87 - 2 * Math.Abs(Math.Sin(time * 4)), 103, 103))
@@ -242,7 +242,7 @@ Friend NotInheritable Class ProceduralSetupWindow : Inherits WindowClass
         If side = 1 Then Write(batch, "Opponent", x + 285, 94, 14, muted)
         Write(batch, ProceduralScenarioSettings.FactionName(factions(side)), x + 126, 127, 27, paper, "Georgia")
         ' Only the Tom faction gets this extra rule line.
-        If factions(side) = GameFaction.Tom Then Write(batch, "Keep the Dynamo within 2 hexes.", x + 129, 168, 13, muted)
+        If factions(side) = GameFaction.ClockworkUnion Then Write(batch, "Keep the Dynamo within 2 hexes.", x + 129, 168, 13, muted)
     End Sub
     Private Sub DrawLegend(batch As DrawingBatch, x As Integer, caption As String, isBase As Boolean)
         ' The marker is 10 design units scaled but never under 4 pixels, so it stays legible
@@ -274,7 +274,7 @@ Friend NotInheritable Class ProceduralSetupWindow : Inherits WindowClass
             ' window at 0, height 20 (pad 4) and width 100, pointer X 130 gives 26/92 ≈ 0.28,
             ' times 9 ≈ 2.5, so Value 3.
             Dim pad = Math.Max(1, Bounds.Height \ 5), ratio = CDbl(input.Position.X - WindowLeft - Bounds.Left - pad) / Math.Max(1, Bounds.Width - 2 * pad) : Value = CInt(Math.Max(0, Math.Min(1, ratio)) * 9)
-            If input.Kind <> InputEventKind.PointerUp OrElse Value = committed Then Return False
+            If input.Kind <> InputEventKind.MouseReleased OrElse Value = committed Then Return False
             committed = Value : Return True
         End Function
         ''' <summary>

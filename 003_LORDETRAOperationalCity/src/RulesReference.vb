@@ -251,7 +251,7 @@ Friend NotInheritable Class RulesScreenClass
     Protected Overrides Sub HandleKey(input As InputEvent)
         ' Only key-down events act. Auto-repeated presses still turn pages, because only
         ' Escape checks IsRepeat.
-        If input.Kind <> InputEventKind.KeyDown Then Return
+        If input.Kind <> InputEventKind.KeyPressed Then Return
         Select Case input.Key
             ' End and Home are matched with an empty branch, so they do nothing on this
             ' screen.

@@ -164,7 +164,7 @@ Friend NotInheritable Class RulesWindow : Inherits WindowClass
         Next
         nextGroup.Visible = entries.Select(Function(e) e.Group).Distinct().Count() > 1
         ' Depends on enum order: only topics from WorldMap onward offer Refresh.
-        refresh.Visible = selected >= RulesTopic.WorldMap
+        refresh.Visible = selected >= RulesTopic.Files
         UpdateButtons()
     End Sub
 
@@ -246,11 +246,11 @@ Friend NotInheritable Class RulesWindow : Inherits WindowClass
             End If
             Label(batch, row.Entry.Name, x, y, 19, gold)
             Dim bodyY = y + 25
-            For Each line In row.Body
+            For Each line As String In row.Body
                 Label(batch, line, x, bodyY, 16, paper)
                 bodyY += 20
             Next
-            For Each line In row.PathLines
+            For Each line As String In row.PathLines
                 Label(batch, line, x, bodyY, 13, pathInk, "Consolas")
                 bodyY += 16
             Next

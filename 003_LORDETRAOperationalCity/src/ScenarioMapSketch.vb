@@ -57,7 +57,7 @@ Friend NotInheritable Class ScenarioMapSketch
                 End If
                 ' Relies on TerrainKind order: only kinds from LightWoods upward, plus Sea,
                 ' can carry route art.
-                If (kind >= TerrainKind.LightWoods OrElse kind = TerrainKind.Sea) Then
+                If (kind >= TerrainKind.River OrElse kind = TerrainKind.Sea) Then
                     Dim routeArtwork = HexMapView.RouteArtwork(x, y, kind, size.Width, size.Height,
                                                                AddressOf scenario.TerrainAt,
                                                                scenario.RoadMask(x, y))
@@ -73,9 +73,9 @@ Friend NotInheritable Class ScenarioMapSketch
             Case TerrainKind.Forest : Return forestInk
             ' Draw calls TerrainInk only for kinds below LightWoods in enum order and paints
             ' the rest with plainInk.
-            Case TerrainKind.LightWoods, TerrainKind.River : Return Color.FromArgb(55, 122, 157)
-            Case TerrainKind.City : Return Color.FromArgb(188, 151, 99)
-            Case TerrainKind.Mountain : Return Color.FromArgb(108, 74, 48)
+            Case TerrainKind.River, TerrainKind.River : Return Color.FromArgb(55, 122, 157)
+            Case TerrainKind.Road : Return Color.FromArgb(188, 151, 99)
+            Case TerrainKind.Bridge : Return Color.FromArgb(108, 74, 48)
             Case TerrainKind.Beach : Return beachInk
             Case Else : Return plainInk
         End Select
@@ -121,7 +121,7 @@ Friend NotInheritable Class ScenarioMapSketch
                 Else
                     ' Kinds from LightWoods upward are painted as plain ground; any marking
                     ' for them comes from the route sprites drawn later.
-                    Dim pigment = If(kind >= TerrainKind.LightWoods, plainInk, TerrainInk(kind))
+                    Dim pigment = If(kind >= TerrainKind.River, plainInk, TerrainInk(kind))
                     ' High ground is warmed and clamped to 0 through 255; plainInk at
                     ' elevation 3 becomes (200, 200, 121).
                     If elevation >= 2 Then

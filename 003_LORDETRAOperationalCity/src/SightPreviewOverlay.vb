@@ -58,14 +58,14 @@ Friend Module SightPreviewOverlay
             stroke = ClearColor
         Dim blocker As Double? = Nothing
         Select Case preview.Status
-            Case PlayerSightStatus.TerrainOnlyTargetReachable
+            Case PlayerSightStatus.TerrainOnly
                 stroke = TerrainOnlyColor
-            Case PlayerSightStatus.TargetOutOfDetail,
-                 PlayerSightStatus.TargetNotEnteredYet
+            Case PlayerSightStatus.OutOfRange,
+                 PlayerSightStatus.UnknownTerrain
                 fraction = 0
                 stroke = UnreachableColor
-            Case PlayerSightStatus.LineBlocked,
-                 PlayerSightStatus.EndpointObstructed
+            Case PlayerSightStatus.Blocked,
+                 PlayerSightStatus.RidgeBlocked
                 ' Without an Obstruction the blocker stays empty, fraction becomes 0 and the whole
                 ' line is dashed with no X.
                 If preview.Obstruction IsNot Nothing Then blocker = preview.ObstructionFraction
@@ -77,7 +77,7 @@ Friend Module SightPreviewOverlay
         Dim revealFraction = Math.Min(lineLength, Math.Max(0.0, length * fraction))
         If revealFraction > 0 Then
             ' The solid part keeps the clear colour even when the status greys the marker.
-            Dim revealStroke = If(preview.Status = PlayerSightStatus.TerrainOnlyTargetReachable, TerrainOnlyColor, ClearColor)
+            Dim revealStroke = If(preview.Status = PlayerSightStatus.TerrainOnly, TerrainOnlyColor, ClearColor)
             DrawStroke(batch, viewport, source, Along(source, dirX, dirY, revealFraction), revealStroke)
         End If
 

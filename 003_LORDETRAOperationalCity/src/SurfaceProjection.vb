@@ -62,9 +62,9 @@ Friend NotInheritable Class SurfaceProjection
             If drop >= 16 Then steepEdges = steepEdges Or sideMask
             If CLng(level.Value) - neighborLevel.Value >= 2L Then halfSteps = halfSteps Or sideMask
             Select Case Map.EdgeAt(column, row, side)
-                Case TerrainEdgeKind.Ridge
+                Case TerrainEdgeKind.Cliff
                     sidesBelow = sidesBelow Or (1 << side)
-                Case TerrainEdgeKind.Stream
+                Case TerrainEdgeKind.Slope
                     openings = openings Or (1 << side)
             End Select
         Next
@@ -80,7 +80,7 @@ Friend NotInheritable Class SurfaceProjection
             Dim first = TerrainArt.NeighborAcrossEdge(column, row, secondSide)
             Dim second = TerrainArt.NeighborAcrossEdge(column, row, firstSide)
             Dim betweenKind = Map.EdgeBetween(first, second)
-            If betweenKind = TerrainEdgeKind.Ridge OrElse betweenKind = TerrainEdgeKind.Road Then diagonalOpenings = diagonalOpenings Or (1 << firstSide)
+            If betweenKind = TerrainEdgeKind.Cliff OrElse betweenKind = TerrainEdgeKind.Slope Then diagonalOpenings = diagonalOpenings Or (1 << firstSide)
         Next
 
         Return New PrismShape(sidesBelow, openings, diagonalOpenings, halfSteps, steepEdges, flatEdges)

@@ -32,7 +32,7 @@ Friend Class TreasuryAnimation
         transfers.Add(t)
         ' A deposit is already carried into the city, so its clink would fire over empty air: only an expenditure that flies into view draws one up front.
         If amount < 0 Then
-            sounds?.Play(ActionSound.TreasuryChange)
+            sounds?.Play(ActionSound.Coins)
             ' Clink group 0, credits 1–3, has now been heard, so Advance will not repeat it.
             t.LastClink = 0
         End If
@@ -70,7 +70,7 @@ Friend Class TreasuryAnimation
                 ' are counted.
                 Dim clink = (credited - 1) \ 3
                 If clink > t.LastClink Then
-                    sounds?.Play(ActionSound.TreasuryChange)
+                    sounds?.Play(ActionSound.Coins)
                     t.LastClink = clink
                 End If
             End If

@@ -127,12 +127,12 @@ Friend Class UnitAnimationClass
         If movement IsNot Nothing AndAlso (movement.CrushedForest OrElse movement.CollapsedBridge) AndAlso
            Not playedCrush AndAlso elapsed >= duration / 2 Then
             playedCrush = True
-            sounds?.Play(ActionSound.Explosion)
+            sounds?.Play(ActionSound.Firework)
         End If
         If firing IsNot Nothing AndAlso (firing.OutgoingBoulder OrElse firing.ReturningBoulder) AndAlso
            Not playedRockImpact AndAlso elapsed >= 0.2 + 0.6 Then
             playedRockImpact = True
-            sounds?.Play(ActionSound.CatapultImpact)
+            sounds?.Play(ActionSound.BoulderImpact)
         End If
     End Sub
 
@@ -214,7 +214,7 @@ Friend Class UnitAnimationClass
             ' Speech shows only if the speaker is alive, still on the hex it spoke from and that
             ' hex is visible; otherwise the phase has zero length and passes unseen.
             If speaker IsNot Nothing AndAlso Not speaker.IsDestroyed AndAlso speaker.Position = utterance.Hex AndAlso
-               playerView.GetHexVisibility(utterance.Hex.X, utterance.Hex.Y) = PlayerHexVisibility.Visible Then
+               playerView.GetHexVisibility(utterance.Hex.X, utterance.Hex.Y) = PlayerHexVisibility.UnitsVisible Then
                 _Speech = utterance
                 ' Twenty characters give 1.65 + 0.9 = 2.55 s.
                 duration = 1.65 + utterance.Text.Length * 0.045
@@ -259,21 +259,21 @@ Friend Class UnitAnimationClass
                 Case 13, 14, 15
                     Continue For
                 Case 0
-                    sound = If(firingIds Is Nothing, ActionSound.Ballista, ActionSound.OutgoingCatapult)
+                    sound = If(firingIds Is Nothing, ActionSound.SplinteringWood, ActionSound.Firework)
                 Case 17, 18, 19
-                    sound = If(firingIds Is Nothing, ActionSound.BoulderImpact, ActionSound.AirborneCatapult)
+                    sound = If(firingIds Is Nothing, ActionSound.BoulderImpact, ActionSound.Firework)
                 Case 2
                     If firingIds IsNot Nothing Then Continue For
-                    sound = ActionSound.AxeImpact
+                    sound = ActionSound.SplinteringWood
                 Case 12, 16
-                    sound = If(firingIds Is Nothing, ActionSound.Bow, ActionSound.BowVolley)
-                    If firingIds IsNot Nothing AndAlso individual.MountId.HasValue Then sound = ActionSound.OutgoingCatapult
+                    sound = If(firingIds Is Nothing, ActionSound.Rifle, ActionSound.Rifle)
+                    If firingIds IsNot Nothing AndAlso individual.MountId.HasValue Then sound = ActionSound.Firework
                 Case 11
-                    sound = If(firingIds Is Nothing, ActionSound.Bow, ActionSound.Skirmish)
+                    sound = If(firingIds Is Nothing, ActionSound.Rifle, ActionSound.Rifle)
                 Case 1
-                    sound = If(firingIds Is Nothing, ActionSound.Sword, ActionSound.Skirmish)
+                    sound = If(firingIds Is Nothing, ActionSound.SplinteringWood, ActionSound.Rifle)
                 Case 3
-                    sound = If(firingIds Is Nothing, ActionSound.MountedBow, ActionSound.MountedSword)
+                    sound = If(firingIds Is Nothing, ActionSound.Paws, ActionSound.Paws)
                 Case Else
                     Continue For
             End Select
@@ -291,7 +291,7 @@ Friend Class UnitAnimationClass
         FiringFrameCount = 0
         For Each individual In unit.Individuals
             If individualIds.Contains(individual.Id) Then
-                Dim id = UnitArt.GetSpriteId(individual.SpriteSetId, UnitSpriteAnimation.Firing, 0)
+                Dim id = UnitArt.GetSpriteId(individual.SpriteSetId, UnitSpriteAnimation.Attack, 0)
                 FiringFrameCount = Math.Max(FiringFrameCount, animationFrameCount(id, 4))
             End If
         Next

@@ -175,10 +175,10 @@ Friend NotInheritable Class UnitRosterPart
       Dim figureX As Integer = inner.Left + ring
       For Each individual As PlayerIndividualView In unit.Figures
          If Not individual.IsDestroyed Then
-            Dim spriteId As Integer = UnitArt.GetFacingSpriteId(individual.SpriteSetId, UnitSpriteAnimation.Standard, 0, unit.FacesLeft)
+            Dim spriteId As Integer = UnitArt.GetFacingSpriteId(individual.SpriteSetId, UnitSpriteAnimation.Idle, 0, unit.FacesLeft)
             Dim bounds As New Rectangle(figureX, symbolsTop, figureSize, figureSize)
             Call batch.DrawSprite(spriteId, bounds)
-            If DayCycle.IsNight(view.Phase) Then Call DaylightArt.DrawAnimalEye(batch, bounds, individual.SpriteSetId, UnitSpriteAnimation.Standard, 0, unit.FacesLeft)
+            If DayCycle.IsNight(view.Phase) Then Call DaylightArt.DrawAnimalEye(batch, bounds, individual.SpriteSetId, UnitSpriteAnimation.Idle, 0, unit.FacesLeft)
             figureX += figureSize
          End If
       Next individual
@@ -222,9 +222,9 @@ Friend NotInheritable Class UnitRosterPart
    ''' </summary>
    Public Overrides Function HandlePointer(ByVal input As InputEvent) As Boolean
       Dim target As Integer = TargetAt(input.Position)
-      If input.Kind = InputEventKind.Press Then
+      If input.Kind = InputEventKind.MousePressed Then
          pressedTarget = target
-      ElseIf input.Kind = InputEventKind.Release Then
+      ElseIf input.Kind = InputEventKind.MouseReleased Then
          If IsHovered AndAlso pressedTarget = target Then
             Select Case target
                Case PreviousPage

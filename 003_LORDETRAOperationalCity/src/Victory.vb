@@ -81,7 +81,7 @@ Friend NotInheritable Class VictoryWindow
       ReDim dancers(figures.Length - 1)
       summary = $"{cause}    /    {survived} {If(survived = 1, "survivor", "survivors")}"
       For id As Integer = 0 To frameCounts.Length - 1
-         Dim spriteId As Integer = UnitArt.GetSpriteId(id, UnitSpriteAnimation.Ready, 0)
+         Dim spriteId As Integer = UnitArt.GetSpriteId(id, UnitSpriteAnimation.Idle, 0)
          ' Clamped to 1 so the frame index modulo in DrawDancers never divides by zero.
          frameCounts(id) = Math.Max(1, ui.GetAnimationFrameCount(spriteId, 4))
       Next id
@@ -113,7 +113,7 @@ Friend NotInheritable Class VictoryWindow
       Dim burst As Long = CLng(Math.Floor((clock.Elapsed.TotalSeconds + VictoryWindow.OpeningPhase - VictoryWindow.LaunchTime) / VictoryWindow.ShellSpacing))
       If burst > lastBurst Then
          lastBurst = burst
-         If ui.Sounds IsNot Nothing Then Call ui.Sounds.Play(ActionSound.Explosion)
+         If ui.Sounds IsNot Nothing Then Call ui.Sounds.Play(ActionSound.Firework)
       End If
    End Sub
 
@@ -268,7 +268,7 @@ Friend NotInheritable Class VictoryWindow
          Dim jut As Integer = CInt(size * (spring - 0.5) * 0.1)
          ' Animation runs at 8 frames per second, offset by index so dancers are out of step.
          Dim frame As Integer = CInt(Math.Floor(seconds * 8.0 + index)) Mod frameCounts(figure.SpriteSetId)
-         Dim spriteId As Integer = UnitArt.GetSpriteId(figure.SpriteSetId, UnitSpriteAnimation.Ready, frame)
+         Dim spriteId As Integer = UnitArt.GetSpriteId(figure.SpriteSetId, UnitSpriteAnimation.Idle, frame)
          Dim feet As New Rectangle(x - (size - jut) \ 2, baseline - size - jut - crouch, size - jut, size + jut)
          dancers(index) = (baseline, New SpritePlacement(spriteId, feet, New Rectangle))
          ' Shadows are filled here, before any sprite, so every dancer stands on top of them.

@@ -214,7 +214,7 @@ Public Module CombatRulesClass
         ' for all units in the roster.
         Dim forestCount = ReconRulesClass.ForestCoverOnLine(game.Map, source, target, knowledge)
         Dim sightStatus = ReconRulesClass.TraceSightLine(game.Map, source, target, knowledge, Nothing, 1.0)
-        If sightStatus = PlayerSightStatus.ShapeOnly Then estimated = True
+        If sightStatus = PlayerSightStatus.Blocked Then estimated = True
         ' This flag is set when the target's ground is at least 2 above the source's and the
         ' player has explored both hexes, or when no player view is given. CLng keeps the
         ' subtraction from overflowing. Only kinds whose maximum range is above 1 receive the
@@ -223,7 +223,7 @@ Public Module CombatRulesClass
             CLng(game.Map.GroundElevationAt(target.X, target.Y)) - CLng(game.Map.GroundElevationAt(source.X, source.Y)) >= 2
         ' Firing needs a sight trace of ShapeAndPosition or ShapeOnly; any other status leaves
         ' every member of the roster unable to fire.
-        Dim traceAllowsFiring As Boolean = sightStatus = PlayerSightStatus.ShapeAndPosition OrElse sightStatus = PlayerSightStatus.ShapeOnly
+        Dim traceAllowsFiring As Boolean = sightStatus = PlayerSightStatus.TerrainVisible OrElse sightStatus = PlayerSightStatus.Blocked
         For Each unit In units
             ' With a player view given, occupants always count as revealed; otherwise the unit's
             ' controlling player must see units in the target hex.

@@ -342,7 +342,7 @@ Friend NotInheritable Class ComputerCommander
         Dim position As Point = square.Value
         If Not (recon.CanSeeUnits(position.X, position.Y) AndAlso game.GetUnitsAt(position.X, position.Y).Count = 0) OrElse
            Not CombatRulesClass.HasShooterInRange(game, unit, HexRulesClass.Distance(unit.Position, position)) OrElse
-           Not ReconRulesClass.TraceSightLine(game.Map, unit.Position, position, recon, Nothing, 1.0) = PlayerSightStatus.Clear Then
+           Not ReconRulesClass.TraceSightLine(game.Map, unit.Position, position, recon, Nothing, 1.0) = PlayerSightStatus.TerrainVisible Then
             Return Nothing
         End If
 
@@ -918,7 +918,7 @@ Friend NotInheritable Class ComputerCommander
                         ' reaches the end point and a clear sight line as traced on this
                         ' side's view; each such enemy costs 9.
                         If enemy.ActionPoints >= 50 AndAlso CombatRulesClass.WeaponCanReach(game.Map, enemyKind, enemy.Position, furthest, distanceToFurthest, ai.recon) AndAlso
-                           ReconRulesClass.TraceSightLine(game.Map, enemy.Position, furthest, ai.recon, Nothing, 1.0) = PlayerSightStatus.Clear Then
+                           ReconRulesClass.TraceSightLine(game.Map, enemy.Position, furthest, ai.recon, Nothing, 1.0) = PlayerSightStatus.TerrainVisible Then
                             worth -= 9
                         End If
                     Next
@@ -1313,7 +1313,7 @@ Friend NotInheritable Class ComputerCommander
                     Dim sight As PlayerSightStatus = ReconRulesClass.TraceSightLine(game.Map, position, target, ai.recon, Nothing, 1.0)
                     ' A line that is Clear or Seen is accepted here, unlike the Clear-only
                     ' tests in TestPlans and TryRangeCheck.
-                    If sight <> PlayerSightStatus.Clear AndAlso sight <> PlayerSightStatus.Seen Then
+                    If sight <> PlayerSightStatus.TerrainVisible AndAlso sight <> PlayerSightStatus.UnitsDetectable Then
                         Continue For
                     End If
 

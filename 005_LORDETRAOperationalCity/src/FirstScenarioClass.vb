@@ -61,16 +61,16 @@ Public NotInheritable Class FirstScenarioClass
     ' before the base tiles below are forced to plain, so they end up plain whatever it does.
     OpenForestPassages(mapData)
     ' Clears the tiles (19,14) and (31,16) that carry the two House flags added below.
-    mapData.SetScenarioTerrain(19, ReptiloidOrcaType, TerrainKind.Plain)
-    mapData.SetScenarioTerrain(31, TuskRamType, TerrainKind.Plain)
+    mapData.SetScenarioTerrain(19, ReptiloidOrcaType, TerrainKind.Plains)
+    mapData.SetScenarioTerrain(31, TuskRamType, TerrainKind.Plains)
     ' Ordinary flags at (21,11) and (19,12) for player 1 and at (29,11) and (32,10) for player 2.
     flags.Add(New VictoryFlagClass(21, LandingCraftType, InfantryPlayer, False))
     flags.Add(New VictoryFlagClass(19, PatrolCutterType, InfantryPlayer, False))
     flags.Add(New VictoryFlagClass(29, LandingCraftType, DogPlayer, False))
     flags.Add(New VictoryFlagClass(32, CoilGunType, DogPlayer, False))
-    flags.Add(New VictoryFlagClass(19, ReptiloidOrcaType, InfantryPlayer, FlagSite.House,
+    flags.Add(New VictoryFlagClass(19, ReptiloidOrcaType, InfantryPlayer, FlagSite.Village,
                                    CType(0, VillageIdentity), "City Guard Base"))
-    flags.Add(New VictoryFlagClass(31, TuskRamType, DogPlayer, FlagSite.House,
+    flags.Add(New VictoryFlagClass(31, TuskRamType, DogPlayer, FlagSite.Village,
                                    CType(0, VillageIdentity), "Wild Pack Base"))
 
     ' The first point is (14,21). The loop pairs each location with villageIds by index, so
@@ -80,13 +80,13 @@ Public NotInheritable Class FirstScenarioClass
         New Point(19, 33), New Point(30, 35), New Point(25, 27)
       }
     Dim villageIds() As VillageIdentity = {
-        VillageIdentity.New_Corrugate, VillageIdentity.New_Uldum,
-        VillageIdentity.New_Jamaica, VillageIdentity.New_Candy,
-        VillageIdentity.New_Almada, VillageIdentity.New_Figurence
+        VillageIdentity.Kanaki, VillageIdentity.Pigtown,
+        VillageIdentity.Palmville, VillageIdentity.Desadora,
+        VillageIdentity.Esmeralda, VillageIdentity.Popovs
       }
     For villageIndex = 0 To villageFlagLocations.Length - 1
       Dim flagLocation = villageFlagLocations(villageIndex)
-      mapData.SetScenarioTerrain(flagLocation.X, flagLocation.Y, TerrainKind.Plain)
+      mapData.SetScenarioTerrain(flagLocation.X, flagLocation.Y, TerrainKind.Plains)
       ' Village flags get owner 0, which matches neither player id. Each village tile was set to
       ' plain on the line before.
       flags.Add(New VictoryFlagClass(flagLocation.X, flagLocation.Y, 0, FlagSite.Village,
@@ -132,7 +132,7 @@ Public NotInheritable Class FirstScenarioClass
           ' offsets are 0, and (0+13) Mod 13 = 0, so the tile is cleared.
           If (((ny + RaftTurtleType) Mod RaftTurtleType) < 2) OrElse (((nx + GearFerryType) Mod
             GearFerryType) < 2) Then
-            map.SetScenarioTerrain(x, y, TerrainKind.Plain)
+            map.SetScenarioTerrain(x, y, TerrainKind.Plains)
           End If
         End If
       Next
@@ -305,7 +305,7 @@ Public NotInheritable Class FirstScenarioClass
                            condorPosition, 2, nextIndividualId))
     End If
     If monstrosaurusPosition.HasValue Then
-      Dim monstrosaurusType = unitTypes(MonstrosaurusType)
+      Dim monstrosaurusType = unitTypes(FirstScenarioClass.MonstrosaurusType)
       ' The monstrosaurus always gets regime 2, even in the hippo branch.
       units.Add(CreateUnit(PatrolCutterType, monstrosaurusType.Name, DogRegime, monstrosaurusType,
                            monstrosaurusPosition.Value, 1, nextIndividualId))

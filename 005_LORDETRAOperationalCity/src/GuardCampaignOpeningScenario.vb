@@ -23,7 +23,7 @@ Friend NotInheritable Class GuardCampaignOpeningScenario
     ' is called after all terrain is set.
     For y = 0 To mapData.Height - 1 Step +1
       For x = 0 To mapData.Width - 1 Step +1
-        mapData.SetScenarioTerrain(x, y, TerrainKind.Plain)
+        mapData.SetScenarioTerrain(x, y, TerrainKind.Plains)
       Next
     Next
     Dim forest() = {
@@ -46,12 +46,12 @@ Friend NotInheritable Class GuardCampaignOpeningScenario
     }
 
     Dim flags() As VictoryFlagClass = {
-      New VictoryFlagClass(guardVillage.X, guardVillage.Y, 1, FlagSite.House,
+      New VictoryFlagClass(guardVillage.X, guardVillage.Y, 1, FlagSite.Village,
                            CType(0, VillageIdentity), "Guard Nation Base"),
       New VictoryFlagClass(dogDenPoint.X, dogDenPoint.Y, 2, FlagSite.Village,
-                           VillageIdentity.New_Corrugate, Nothing),
+                           VillageIdentity.Kanaki, Nothing),
       New VictoryFlagClass(nextDog.X, nextDog.Y, 2, FlagSite.Village,
-                           VillageIdentity.New_Jamaica, Nothing)
+                           VillageIdentity.Palmville, Nothing)
     }
 
     Dim unitTypes = FirstScenarioClass.CreateStandardUnitTypes(100)
@@ -82,7 +82,7 @@ Friend NotInheritable Class GuardCampaignOpeningScenario
                                      New Point(6, 2), False, 0, Nothing)
 
     Dim data = New GameDataClass(mapData, players, regimes, unitTypes.Values, units,
-                                 1, flags, Nothing, True, DayPhase.EarlyLight)
+                                 1, flags, Nothing, True, DayPhase.Dawn)
     ' Every player starts with the surveyed map remembered, unlike FirstScenario's distance-based
     ' reveal.
     For Each pl In players

@@ -105,7 +105,7 @@ Friend NotInheritable Class GuardCampaignScenario
         Select Case level
             Case 2
                 map = {"...ffff...ff.", "...fff.......", "......ff..-v.", ".....f----...", ".H---n...-...", "....fff..-v..", ".....ffff....", ".........ffff"}
-                faction = GameFaction.Forest
+                faction = GameFaction.WildPack
                 turnLimit = 6
                 ' The first player units stand on the H at column 1, row 4. The first unit added
                 ' also supplies the map's start point further down.
@@ -120,7 +120,7 @@ Friend NotInheritable Class GuardCampaignScenario
                 addUnit(2, 4, 2, 11, 1).Duty = New CampaignDuty(New Point(8, 3), 3, "Kree! I watch the road.", "A parcel for me!", New Point(5, 4), True, 0, Nothing)
             Case 3
                 map = {".ffff..|........", "..fff..|....^^^.", ".......|.fffv^^.", "...ff..|....--..", ".H--n--=------..", ".......|...-....", "..fff...|...v...", "....^^..|..fff..", "....^n^.|..ff...", ".ffff...|......."}
-                faction = GameFaction.River
+                faction = GameFaction.HippoRiders
                 turnLimit = 6
                 addUnit(1, 1, 3, 1, 4)
                 addUnit(1, 1, 3, 2, 3)
@@ -131,7 +131,7 @@ Friend NotInheritable Class GuardCampaignScenario
                 addUnit(2, 6, 1, 12, 2).Duty = New CampaignDuty(New Point(9, 2), 3, "Watching the reeds.", "There! At the bank!", Nothing, False, 0, Nothing)
             Case 4
                 map = {"...ffff.........fff", "..ffff.............", "....ff.^-v----.....", "......f-^22^fff....", ".......-^2^..fffE..", ".....---.^^.....-..", "..H--n---.^^...--..", "........--n----v...", "..ffff^^^^...fff...", "......^22^....ff...", "ffff...^^ffff......", "..................."}
-                faction = GameFaction.Mountain
+                faction = GameFaction.ClockworkUnion
                 turnLimit = 7
                 ' Only stories with an E in the grid use this name; stories 2 and 3 have no E and
                 ' leave it Nothing.
@@ -148,7 +148,7 @@ Friend NotInheritable Class GuardCampaignScenario
                 ' The grid is ringed by sea, and the H at column 9, row 6 is where the first
                 ' player unit stands.
                 map = {"~~~~~~~~~~~~~~~~~~~~~~~", "~~~~...~~~~~~~~....~~~~", "~~..ff..~~~~~~......~~~", "~~.fff...~~~~....ff.E~~", "~..n^^...~~~~.---fff..~", "~..^^.....~~~~.--^^...~", "~....----H~~~~~.-^^^..~", "~~..ff-..~~~~~.-v^^...~", "~~....g.~~~~~~.-.fff.~~", "~~~..ff..~~~~..n.....~~", "~~~~.....~~~~~......~~~", "~~~~....~~~~~~~..ff.~~~", "~~~~~..~~~~~~~~~..~~~~~", "~~~~~~~~~~~~~~~~~~~~~~~"}
-                faction = GameFaction.Forest
+                faction = GameFaction.WildPack
                 turnLimit = 7
                 enemyFlagName = "Fang Harbour"
                 addUnit(1, 1, 3, 9, 6)
@@ -164,7 +164,7 @@ Friend NotInheritable Class GuardCampaignScenario
                 addUnit(2, 14, 1, 20, 10).Duty = New CampaignDuty(New Point(11, 9), 4, "Little boat. Big splash.", "Down you go!", New Point(12, 4), True, 0, Nothing)
             Case 6
                 map = {"~~~~~~~~~~~~~~~~~~~~~~~~~~~~", "~~~~...~~~~~~~~~~~~~~...~~~~", "~~.fff..~~~~~~~~~~~......~~~", "~.fff...~~~~~~~~~~...^^^..~~", "~...^^...~~~..~~~~...fff...~", "~...^2^..~~.n-.~~~~...vff..~", "~~..^^--H~~.-...~~~~.-^2^..~", "~~....-.~~~~-ff.~~~..-^^..~~", "~~~..n-.~~~.-^2^.~E----...~~", "~~.ff..~~~~.-^^..~~...-....~", "~~..ff.~~~~~--...~~~..-fff.~", "~~......~~~~.nf.~~~~~.-v...~", "~~~.....~~~~~...~~~~~.ff^.~~", "~~~....~~~~~~..~~~~~......~~", "~~~~..~~~~~~~~~~~~~~.....~~~", "~~~~~~~~~~~~~~~~~~~~~...~~~~", "~~~~~~~~~~~~~~~~~~~~~~~~~~~~"}
-                faction = GameFaction.Mountain
+                faction = GameFaction.ClockworkUnion
                 turnLimit = 10
                 enemyFlagName = "East Light"
                 addUnit(1, 1, 3, 8, 6)
@@ -183,7 +183,7 @@ Friend NotInheritable Class GuardCampaignScenario
                 addUnit(2, 18, 1, 17, 7).Duty = New CampaignDuty(New Point(17, 7), 3, "East channel patrol.", "Range set. Fire!", New Point(18, 11), True, 0, Nothing)
             Case 7
                 map = {"..ffff...|...^^^ff..", ".fff.....|..f^^^^..f", "...ff.-..|.fff..^^..", ".....n---=---v----..", "....-.....|....ff--.", "..H--.....|^^.ffff-E", "....-fff..|.^^^.fff-", ".....--...|....ff.-.", "......n--.|..f..--v.", "........--=----v--..", "ffff......|.ff^^....", ".ff^^^....|...^^ffff"}
-                faction = GameFaction.Forest
+                faction = GameFaction.WildPack
                 turnLimit = 8
                 enemyFlagName = "Splitbank Mill"
                 startPhase = DayPhase.Evening
@@ -199,7 +199,7 @@ Friend NotInheritable Class GuardCampaignScenario
                 addUnit(2, 5, 1, 13, 9).Duty = New CampaignDuty(New Point(10, 9), 2, "Wood goes CRACK.", "Make a bigger splash!", Nothing, False, 0, Nothing)
             Case 8
                 map = {"ff.....^^^^^..ff.......", "...ff..^^22^^..fff..^^.", ".....ff.^^222^...^^^^..", ".....-----n---^2^^.f...", ".....-.ff.^^..-^2^^-v..", "....-..ff^^..-^^^^.-...", "..H--.ffff...-----.--E.", "....-f..^^.ffff.^^.^.-.", "....---n-^..ff.^22^^.-.", ".....ff..-..^^..^22^.-.", "......ff.--..^^^.^^^-v.", ".......ff..---v-----...", "...^^..f....ff....^^...", "...^^^..ffff...^^^^...."}
-                faction = GameFaction.Mountain
+                faction = GameFaction.ClockworkUnion
                 turnLimit = 9
                 enemyFlagName = "Bell Foundry"
                 startPhase = DayPhase.Morning
@@ -218,12 +218,12 @@ Friend NotInheritable Class GuardCampaignScenario
                 addUnit(2, 8, 2, 21, 6).Duty = New CampaignDuty(New Point(21, 6), 0, "Watch at the foundry door.", "Hold the casting floor!", Nothing, False, 0, Nothing)
             Case 9
                 map = {"~~~~~~~~~~~~~~~~~~~~~~~~~", "~~....~~~~~~~~~~~....~~~~", "~.ff^^..~~~~~~~..^^ff.~~~", "~....f--.~~~~~.-v---^f..~", "~~..g--..~~~~~...ff--^^.~", "~~...---.H~~~~~...^^--v.~", "~.ff^^...~~~~~~~~~~.ff-.~", "~.ff....~~~..~~~~~~~..--.", "~~......~~.-..~~~~..ff--~", "~~.....~~..n-.~~~.^^-...~", "~..ff..~~~...~~.v---.-.~~", "~~....~~~~~~~~~~..f--E..~", "~~~...~~~~~~~~~~~.^^ff.~~", "~~~~~~~~~~~~~~~~~~...~~~~", "~~~~~~~~~~~~~~~~~~~~~~~~~"}
-                faction = GameFaction.River
+                faction = GameFaction.HippoRiders
                 turnLimit = 9
                 enemyFlagName = "Pearl Quay"
                 ' Story 9 also lands a kind-1 player unit of count 2 across the water at column
                 ' 12, row 9, a road cell beside the neutral village there.
-                startPhase = DayPhase.Night
+                startPhase = DayPhase.Midnight
                 addUnit(1, 1, 3, 9, 5)
                 addUnit(1, 1, 3, 8, 5)
                 addUnit(1, 1, 3, 7, 4)
@@ -242,7 +242,7 @@ Friend NotInheritable Class GuardCampaignScenario
                 addUnit(2, 6, 2, 22, 5)
             Case 10
                 map = {"..fff.....^^|...^^222^^.ff...", "..ff.fff.^^.|...^^22^^ffff...", "..fff.^^^^..|...^^2^...-v....", "....ff..-n--|.....---^^.-ff..", "......----.-=------.^^--.....", "......-..ff.|..fff-^^2^.-....", ".....-..fff.|..ff.--^^^.-....", "....--..^^^.|.^^..v----.-....", "...g--..^^...|.^^^...ff----..", ".....---.ff.~~~.^^22^^..f.-..", ".......--.f.~~~~~.^22^..f.-..", "......---H~~~~~~~~.^^^ff---E.", "....fff..~~~~~~~~~~..----f-..", "..ff....~~~~~~~~~~.-v.ff-v...", "..fff.~~~~~~~~~~~~....^^^^...", "....~~~~~~~~~~~~~~~~..^^ff...", ".~~~~~~~~~~~~~~~~~~~~~~..fff."}
-                faction = GameFaction.Mountain
+                faction = GameFaction.ClockworkUnion
                 turnLimit = 12
                 enemyFlagName = "Crown Gate"
                 startPhase = DayPhase.Dawn
@@ -295,7 +295,7 @@ Friend NotInheritable Class GuardCampaignScenario
                     ' Every other cell is first made Field or Forest, and the cases below only
                     ' overwrite it. Hills, flags and villages therefore stay Field; for example,
                     ' '2' becomes Field at elevation 2.
-                    mapData.SetScenarioTerrain(col, row, If(ch = "f"c, TerrainKind.Forest, TerrainKind.Field))
+                    mapData.SetScenarioTerrain(col, row, If(ch = "f"c, TerrainKind.Forest, TerrainKind.Plains))
                     Select Case ch
                         Case "2"c, "^"c
                             mapData.SetScenarioElevation(col, row, If(ch = "^"c, 1, 2))
@@ -309,7 +309,7 @@ Friend NotInheritable Class GuardCampaignScenario
                             Dim isHome As Boolean = ch = "H"c
                             ' H always gives a player-owned base named Guard Nation Base; E gives
                             ' an enemy base with the story's flag name.
-                            flags.Add(New VictoryFlagClass(col, row, If(isHome, 1, 2), FlagSite.Base, VillageIdentity.None, If(isHome, "Guard Nation Base", enemyFlagName)))
+                            flags.Add(New VictoryFlagClass(col, row, If(isHome, 1, 2), FlagSite.SupplyBase, VillageIdentity.Unnamed, If(isHome, "Guard Nation Base", enemyFlagName)))
                         Case "g"c, "n"c, "v"c
                             ' Villages are numbered 1, 2, 3 in scan order, row by row and then
                             ' left to right. In story 2, the v at (11, 2) is village 1, the n at

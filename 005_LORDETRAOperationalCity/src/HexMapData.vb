@@ -182,10 +182,10 @@ Public NotInheritable Class HexMapData
                                             row As Integer) As PlayerHexVisibility
         If recon.IsTerrainVisible(column, row) Then
             Return If(recon.CanSeeUnits(column, row),
-                      PlayerHexVisibility.CurrentWithUnits,
-                      PlayerHexVisibility.CurrentWithoutUnits)
+                      PlayerHexVisibility.UnitsVisible,
+                      PlayerHexVisibility.TerrainVisible)
         End If
-        Return If(recon.IsExplored(column, row), PlayerHexVisibility.Remembered, PlayerHexVisibility.Unknown)
+        Return If(recon.IsExplored(column, row), PlayerHexVisibility.Explored, PlayerHexVisibility.Unexplored)
     End Function
 
     Friend Sub SetScenarioTerrain(column As Integer, row As Integer, terrain As TerrainKind)
@@ -194,7 +194,7 @@ Public NotInheritable Class HexMapData
         If terrain >= TerrainKind.River Then
             ' A route on water is refused before any table changes, so a failed call leaves the
             ' map untouched.
-            If tiles(column, row) = TerrainKind.None Then
+            If tiles(column, row) = TerrainKind.Unknown Then
                 Throw New ArgumentException("A road or river requires land.")
             End If
             ' The route may force a water-level elevation of 0. It is checked against neighbours
@@ -212,13 +212,13 @@ Public NotInheritable Class HexMapData
         Dim baseElevation As Integer = ElevationForTerrain(terrain, groundElevations(column, row))
         ValidateElevation(column, row, baseElevation)
         ' Setting a ground kind removes any route on the hex.
-        routes(column, row) = TerrainKind.None
+        routes(column, row) = TerrainKind.Unknown
         groundElevations(column, row) = baseElevation
         groundCover(column, row) = terrain
         RefreshCoast(column, row)
         ' Neighbours only gain or lose a beach when this hex turns from water to land or from land
         ' to water, so other edits skip the six-neighbour refresh.
-        If coveringChanged = TerrainKind.None OrElse terrain = TerrainKind.None Then
+        If coveringChanged = TerrainKind.Unknown OrElse terrain = TerrainKind.Unknown Then
             For direction = 0 To 5
                 Dim neighbor As Point = TerrainArt.NeighborAcrossEdge(column, row, direction)
                 If Contains(neighbor) Then
@@ -235,13 +235,13 @@ Public NotInheritable Class HexMapData
     ''' </summary>
     Private Sub RefreshCoast(column As Integer, row As Integer)
         Dim base As TerrainKind = groundCover(column, row)
-        If base = TerrainKind.Forest OrElse base = TerrainKind.Grass Then
+        If base = TerrainKind.Forest OrElse base = TerrainKind.Plains Then
             If groundElevations(column, row) = 0 AndAlso
                Not TerrainArt.RiverChannel(routes(column, row)) Then
                 For direction = 0 To 5
                     Dim neighbor As Point = TerrainArt.NeighborAcrossEdge(column, row, direction)
                     If Contains(neighbor) AndAlso
-                       groundCover(neighbor.X, neighbor.Y) = TerrainKind.None Then
+                       groundCover(neighbor.X, neighbor.Y) = TerrainKind.Unknown Then
                         base = TerrainKind.Beach
                         Exit For
                     End If
@@ -432,7 +432,7 @@ Public NotInheritable Class HexMapData
     Public Function EdgeBetween(first As Point, second As Point) As TerrainEdgeKind
         ' An edge with either end off the map has no kind rather than throwing.
         If Not Contains(first) OrElse Not Contains(second) Then
-            Return TerrainEdgeKind.None
+            Return TerrainEdgeKind.Unknown
         End If
         Dim direction As Integer = TerrainSlopes.DirectionBetween(first, second)
         ' Both heights are passed so the slope table can combine its stored flag with the actual
@@ -483,7 +483,7 @@ Public NotInheritable Class HexMapData
         If TerrainAt(cell.X, cell.Y) <> TerrainKind.Forest Then Return False
         ' Going through SetScenarioTerrain removes any route, makes RefreshCoast drop the plant
         ' list, and runs the finalized elevation check.
-        SetScenarioTerrain(cell.X, cell.Y, TerrainKind.Clearing)
+        SetScenarioTerrain(cell.X, cell.Y, TerrainKind.CrushedForest)
         Return True
     End Function
 
@@ -556,7 +556,7 @@ Public NotInheritable Class HexMapData
                 ' off, since terrain is not finalized.
                 SetScenarioTerrain(column, row,
                                    If(forestField > 0.55, TerrainKind.Forest,
-                                      TerrainKind.Grass))
+                                      TerrainKind.Plains))
             Next
         Next
 
@@ -586,7 +586,7 @@ Public NotInheritable Class HexMapData
                 Dim scarpSide As Integer = ((regionX + regionY) \ ContinentRegion) Mod 2
                 For row = regionY To regionY + ContinentRegion - 1
                     For column = regionX To regionX + ContinentRegion - 1
-                        If tiles(column, row) = TerrainKind.None Then Continue For
+                        If tiles(column, row) = TerrainKind.Unknown Then Continue For
                         ' Each land hex is measured in rotated coordinates from the region's
                         ' center, so ridges follow the region's own orientation.
                         Dim seaNormalAlong As Double = column + (row And 1) * 0.5 - regionX - 25
@@ -688,7 +688,7 @@ Public NotInheritable Class HexMapData
             For column = 0 To Width - 1
                 ' Every land hex is a starting point, because any of them may be too far below a
                 ' neighbour.
-                If tiles(column, row) <> TerrainKind.None Then normalizedQueue.Enqueue(New Point(column, row))
+                If tiles(column, row) <> TerrainKind.Unknown Then normalizedQueue.Enqueue(New Point(column, row))
             Next
         Next
         Do While normalizedQueue.Count > 0
@@ -710,7 +710,7 @@ Public NotInheritable Class HexMapData
         ' height, so no single-hex pit or knoll remains.
         For row = 1 To Height - 2
             For column = 1 To Width - 2
-                If tiles(column, row) = TerrainKind.None Then Continue For
+                If tiles(column, row) = TerrainKind.Unknown Then Continue For
                 ' The east neighbour's height is the one candidate; the hex takes it only if all
                 ' six neighbours share it. This can undo part of the one-step smoothing, and the
                 ' final check allows two steps.
@@ -741,7 +741,7 @@ Public NotInheritable Class HexMapData
         Dim fromSeaQueue As New Queue(Of Point)()
         For y = 0 To Height - 1
             For x = 0 To Width - 1
-                If tiles(x, y) = TerrainKind.None Then
+                If tiles(x, y) = TerrainKind.Unknown Then
                     fromSeaQueue.Enqueue(New Point(x, y))
                 Else
                     ' -1 marks land not yet reached. Land with no path to water keeps it.
@@ -800,7 +800,7 @@ Public NotInheritable Class HexMapData
             End If
 
             Dim minimumKind As PlantKind = If(largeTrees < MaximumLargeTreesPerHex, PlantKind.Tree,
-                PlantKind.Branches)
+                PlantKind.SmallTree)
             ' The draw runs from the minimum kind up to but excluding 3. Once two Trees are
             ' placed, the lower bound moves to Branches so no further Tree can appear.
             Dim kind As PlantKind = CType(hexRandom.Next(CInt(minimumKind), 3), PlantKind)

@@ -174,7 +174,7 @@ Module MovementRulesClass
                     If cost IsNot Nothing AndAlso troop.CrushesForest AndAlso
                        hex <> Me.Unit.Position AndAlso
                        recon.IsExplored(hex.X, hex.Y) AndAlso
-                       game.Map.TerrainAt(hex.X, hex.Y, recon) = Terrain.TerrainKind.SparseForest Then
+                       game.Map.TerrainAt(hex.X, hex.Y, recon) = Terrain.TerrainKind.Forest Then
                         cost = Me.Unit.TurnStartAP
                     End If
                     If cost Is Nothing Then Continue For
@@ -232,7 +232,7 @@ Module MovementRulesClass
 
         If Core.UnitArt.IsNaval(troop.SpriteSetId) Then
             If (knowledge Is Nothing OrElse knowledge.IsExplored(destination.X, destination.Y)) AndAlso
-               map.TerrainAt(destination.X, destination.Y, knowledge) <> Terrain.TerrainKind.Water Then
+               map.TerrainAt(destination.X, destination.Y, knowledge) <> Terrain.TerrainKind.Sea Then
 
                 Return Nothing
             End If
@@ -250,16 +250,16 @@ Module MovementRulesClass
         Dim uphill As Boolean = False
         If knownTerrain Then
             destinationTerrain = map.TerrainAt(destination.X, destination.Y, knowledge)
-            If destinationTerrain = Terrain.TerrainKind.Water Then Return Nothing
+            If destinationTerrain = Terrain.TerrainKind.Sea Then Return Nothing
 
             ' Edges are judged only when both hexes are explored.
             If knowledge Is Nothing OrElse knowledge.IsExplored(source.X, source.Y) Then
                 Dim edge = map.EdgeBetween(source, destination)
-                If edge = TerrainEdgeKind.CityWall OrElse edge = TerrainEdgeKind.FullCliff Then Return Nothing
+                If edge = TerrainEdgeKind.Cliff OrElse edge = TerrainEdgeKind.Cliff Then Return Nothing
 
                 ' A step counts as uphill only across a half cliff to higher ground; other edges
                 ' add nothing.
-                uphill = (edge = TerrainEdgeKind.HalfCliff AndAlso
+                uphill = (edge = TerrainEdgeKind.Slope AndAlso
                           map.GroundElevationAt(destination.X, destination.Y) >
                           map.GroundElevationAt(source.X, source.Y))
             End If
@@ -271,7 +271,7 @@ Module MovementRulesClass
         Dim sourceTerrain As Terrain.TerrainKind = If(knowledge Is Nothing OrElse
                                                       knowledge.IsExplored(source.X, source.Y),
                                                       map.TerrainAt(source.X, source.Y, knowledge),
-                                                      Terrain.TerrainKind.Hidden)
+                                                      Terrain.TerrainKind.Unknown)
 
         ' Entering or leaving a river hex costs the whole turn: the AP at turn start when given,
         ' otherwise the troop's maximum.

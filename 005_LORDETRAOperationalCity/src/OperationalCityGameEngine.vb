@@ -122,7 +122,7 @@ Public NotInheritable Class OperationalCityGameEngine
         ' A detection threshold is derived only for hexes the player has some visibility of. For
         ' any other hex it stays Nothing, and a clear line then ends with status Clear.
         Dim threshold As Integer? = Nothing
-        If visibility <> PlayerHexVisibility.None Then _
+        If visibility <> PlayerHexVisibility.Unexplored Then _
             threshold = ReconRulesClass.UnitDetectionThreshold(game.Map.CoverAt(target.X, target.Y, recon))
 
         ' Beyond recon reach, no sight line is traced: recon points are reported as if at distance
@@ -131,7 +131,7 @@ Public NotInheritable Class OperationalCityGameEngine
             reconPoints = ReconRulesClass.GetReconPoints(game, unit, 0, reconMaximum)
             Return New PlayerSightPreview(
                 unit.Position, target, distance, reconPoints, threshold,
-                PlayerSightStatus.None, visibility, Nothing, Nothing, reconMaximum)
+                PlayerSightStatus.OutOfRange, visibility, Nothing, Nothing, reconMaximum)
         End If
 
         Dim blocker As Point? = Nothing
@@ -140,18 +140,18 @@ Public NotInheritable Class OperationalCityGameEngine
         ' parameters. A non-Clear result is returned as it stands, together with that blocker.
         Dim status = ReconRulesClass.TraceSightLine(game.Map, unit.Position, target, recon,
             blocker, blockerSteepness)
-        If status <> PlayerSightStatus.Clear Then _
+        If status <> PlayerSightStatus.TerrainVisible Then _
             Return New PlayerSightPreview(
                 unit.Position, target, distance, reconPoints, threshold, status, visibility,
                 blocker, If(blocker.HasValue, CDbl(blockerSteepness), CType(Nothing, Double?)), reconMaximum)
 
-        status = PlayerSightStatus.Clear
+        status = PlayerSightStatus.TerrainVisible
         ' The target counts as Seen when the points left after distance meet the threshold. For
         ' example, 8 recon points at distance 3 leave 5, so a threshold of 4 gives Seen and a
         ' threshold of 6 gives Unseen.
         If threshold.HasValue Then _
             status = If(reconPoints - distance >= threshold.Value,
-                PlayerSightStatus.Seen, PlayerSightStatus.Unseen)
+                PlayerSightStatus.UnitsDetectable, PlayerSightStatus.TerrainOnly)
 
         Return New PlayerSightPreview(
             unit.Position, target, distance, reconPoints, threshold, status, visibility, Nothing, Nothing, reconMaximum)
@@ -188,13 +188,13 @@ Public NotInheritable Class OperationalCityGameEngine
         ' Each on-map neighbour of the target is tried as a firing hex measured from the unit's
         ' current position. It must be in range for some shooter, have a Clear or Unknown sight
         ' line, and be reachable by some living individual's weapon.
-        For Each hex In HexRulesClass.Neighbors(order.Destination)
+        For Each hex As Point In HexRulesClass.Neighbors(order.Destination)
             If Not game.Map.Contains(hex) Then Continue For
             Dim distance = HexRulesClass.Distance(unit.Position, hex)
             If Not CombatRulesClass.HasShooterInRange(game, unit, distance) Then Continue For
 
             Dim status = ReconRulesClass.TraceSightLine(game.Map, unit.Position, hex, recon, Nothing, 1.0)
-            If status <> PlayerSightStatus.Clear AndAlso status <> PlayerSightStatus.Unknown Then Continue For
+            If status <> PlayerSightStatus.TerrainVisible AndAlso status <> PlayerSightStatus.UnknownTerrain Then Continue For
 
             For Each individual In unit.Individuals
                 If individual.IsDestroyed Then Continue For
@@ -784,7 +784,7 @@ Public NotInheritable Class OperationalCityGameEngine
             Dim collapsed = individualType.CrushesForest _
                 AndAlso game.Map.TerrainAt(destination.X, destination.Y) = TerrainKind.Bridge
             If collapsed Then _
-                game.Map.SetScenarioTerrain(destination.X, destination.Y, TerrainKind.Alluvium)
+                game.Map.SetScenarioTerrain(destination.X, destination.Y, TerrainKind.DestroyedBridge)
             unit.SpendAP(stepCost.Value)
             apSpent += stepCost.Value
             path.Add(destination)
@@ -1018,9 +1018,9 @@ Public NotInheritable Class OperationalCityGameEngine
             ' blocker, an Unknown status means unsurveyed terrain; anything else is reported as a
             ' melee edge that cannot be crossed.
             If blocker.HasValue Then
-                Dim kind = If(status = PlayerSightStatus.Ridge, "Ridge", "Forest")
+                Dim kind = If(status = PlayerSightStatus.RidgeBlocked, "Ridge", "Forest")
                 reason = $"{kind} at ({blocker.Value.X}, {blocker.Value.Y}) blocks the firing line."
-            ElseIf status = PlayerSightStatus.Unknown Then
+            ElseIf status = PlayerSightStatus.UnknownTerrain Then
                 reason = "The firing line crosses unsurveyed terrain and is blocked."
             Else
                 reason = "The attackers cannot cross this hex edge for melee."
@@ -1086,7 +1086,7 @@ Public NotInheritable Class OperationalCityGameEngine
             Dim view = game.GetRecon(ViewerId())
             ' Terrain the viewer has not explored is reported as Field.
             Dim terrain = If(view.IsExplored(capture.Hex.X, capture.Hex.Y),
-                            game.Map.TerrainAt(capture.Hex.X, capture.Hex.Y, view), TerrainKind.Field)
+                            game.Map.TerrainAt(capture.Hex.X, capture.Hex.Y, view), TerrainKind.Plains)
             happenings.Add(New UiFlagCaptured(
                 flag, If(captor Is Nothing, Color.Silver, captor.Color), terrain))
         Next
@@ -1273,8 +1273,16 @@ Public NotInheritable Class OperationalCityGameEngine
         Private ready As GameDataClass
 
         Sub New(ready As GameDataClass)
+            MyBase.New(New Size(ready.Map.Width, ready.Map.Height), CampOf(ready, 1), CampOf(ready, 2),
+                       GetFlagViews(ready), ready.FlagsToWin)
             Me.ready = ready
         End Sub
+
+        ' The base of the given regime, where its side starts.
+        Private Shared Function CampOf(ready As GameDataClass, regimeId As Integer) As Point
+            Return ready.VictoryFlags.Where(Function(f) f.IsBase AndAlso f.OwnerRegimeId = regimeId).
+                Select(Function(f) f.Position).FirstOrDefault()
+        End Function
 
         Public Overrides Function RoadMask(x As Integer, y As Integer) As Integer
             Return ready.Map.RoadMask(x, y)

@@ -536,7 +536,7 @@ Partial Public NotInheritable Class ProceduralScenarioClass
         Dim result = network.ToDictionary(Function(p) p, Function(p) TerrainKind.Road)
         For Each tile In river
             ' A river hex that carries a road becomes a bridge.
-            result(tile) = If(network.Contains(tile), TerrainKind.RoadBridge, TerrainKind.River)
+            result(tile) = If(network.Contains(tile), TerrainKind.Bridge, TerrainKind.River)
         Next
         Return result
     End Function

@@ -25,7 +25,7 @@ Partial Public NotInheritable Class ProceduralScenarioClass
         ' the spur.
         Dim hubs As New HashSet(Of Point)()
         For Each pair In network
-            If pair.Value <> TerrainKind.RoadBridge Then Continue For
+            If pair.Value <> TerrainKind.Bridge Then Continue For
             For Each n In HexRulesClass.Neighbors(pair.Key)
                 If claims.Contains(n) Then hubs.Add(n)
             Next
@@ -38,8 +38,8 @@ Partial Public NotInheritable Class ProceduralScenarioClass
         Dim ordered = scores.Values.OrderBy(Function(v) v).ToArray()
         Dim fraction As Double
         Select Case amount
-            Case MountainAmount.Many : fraction = 0.5
-            Case MountainAmount.Few : fraction = 0.88
+            Case MountainAmount.High : fraction = 0.5
+            Case MountainAmount.Low : fraction = 0.88
             Case Else : fraction = 0.72
         End Select
         ' Percentile cuts: with 100 land hexes, colline is the score at index 40, and sierra
@@ -177,7 +177,7 @@ Partial Public NotInheritable Class ProceduralScenarioClass
         Loop
         Dim summits As New List(Of Point)()
         ' One summit per span land hexes, plus one: 400 hexes at Normal give 3.
-        Dim span = If(amount = MountainAmount.Many, 90, If(amount = MountainAmount.Normal, 180, 360))
+        Dim span = If(amount = MountainAmount.High, 90, If(amount = MountainAmount.Medium, 180, 360))
         Dim range = 1 + land.Count \ span
         For Each point In land.OrderByDescending(Function(p) height(p.X, p.Y)).ThenByDescending(Function(p) scores(p)).ThenBy(Function(p) p.Y).ThenBy(Function(p) p.X)
             ' Candidates run from the highest cap down. Nothing at height 2 or below

@@ -24,17 +24,17 @@ Partial Public NotInheritable Class ProceduralScenarioClass
         Dim names As String()
         Dim spriteBase As Integer
         Select Case regime.FactionId
-            Case GameFaction.School
+            Case GameFaction.CityGuard
                 composition = {1, 1, 1, 1, 1, 3}
                 officers = {3, 3, 3, 3, 3, 1}
                 names = {"Max", "Bob", "Karim"}
                 spriteBase = 4
-            Case GameFaction.Academy
+            Case GameFaction.WildPack
                 composition = {2, 2, 2, 4, 5}
                 officers = {5, 5, 5, 2, 1}
                 names = {"Tarzan", "Brutus", "Cronos"}
                 spriteBase = 7
-            Case GameFaction.Empire
+            Case GameFaction.ClockworkUnion
                 composition = {8, 9, 8, 10}
                 officers = {3, 1, 3, 1}
                 names = {
@@ -42,7 +42,7 @@ Partial Public NotInheritable Class ProceduralScenarioClass
                     "Miss Hertz"
                 }
                 spriteBase = 20
-            Case GameFaction.Conglomerate
+            Case GameFaction.HippoRiders
                 composition = {6, 6, 7}
                 officers = {2, 2, 1}
                 names = {"Char", "Lizi"}

@@ -250,7 +250,7 @@ Public NotInheritable Class ProceduralScenarioClass
         Next
         Dim mountains = settings.Mountains
         ' Auto gives normal mountains on odd seeds and none on even ones.
-        If mountains = MountainAmount.Auto Then mountains = If((seed And 1) <> 0, MountainAmount.Normal, MountainAmount.None)
+        If mountains = MountainAmount.Auto Then mountains = If((seed And 1) <> 0, MountainAmount.Medium, MountainAmount.None)
         If mountains <> MountainAmount.None AndAlso settings.MaxElevation > 0 Then
             Dim highlands As New Random(seed Xor 2406937)
             For Each group In islands
@@ -291,7 +291,7 @@ Public NotInheritable Class ProceduralScenarioClass
         Dim objectiveIncome = sites.Sum(Function(f) f.Value)
         Dim game As New GameDataClass(map, players, regimes, types.Values, units, 1,
                                       sites, (4 * objectiveIncome + 4) \ 5,
-                                      settings.FogOfWar, DayPhase.Day)
+                                      settings.FogOfWar, DayPhase.Morning)
         If settings.FogOfWar Then
             For Each player In players
                 game.GetRecon(player.Id).RememberSurveyedMap()
@@ -424,8 +424,8 @@ Public NotInheritable Class ProceduralScenarioClass
                                 regimes As RegimeClass(), random As Random) As List(Of VictoryFlagClass)
         Dim result As New List(Of VictoryFlagClass)()
         If settings.Bases >= 2 Then
-            result.Add(New VictoryFlagClass(west.X, west.Y, 1, FlagSite.Base, Nothing, regimes(0).Name & " Base"))
-            result.Add(New VictoryFlagClass(east.X, east.Y, 2, FlagSite.Base, Nothing, regimes(1).Name & " Base"))
+            result.Add(New VictoryFlagClass(west.X, west.Y, 1, FlagSite.SupplyBase, Nothing, regimes(0).Name & " Base"))
+            result.Add(New VictoryFlagClass(east.X, east.Y, 2, FlagSite.SupplyBase, Nothing, regimes(1).Name & " Base"))
         End If
         ' Outposts are the bases left after the two home bases, or all of the bases when fewer
         ' than two were requested.
@@ -447,8 +447,8 @@ Public NotInheritable Class ProceduralScenarioClass
         ' decisiveDistance D is the land distance between the homes, and every spacing below
         ' scales with it.
         Dim decisiveDistance = westFromWest(east)
-        For Each role In {FlagSite.Base, FlagSite.Village}
-            Dim count = If(role = FlagSite.Base, insideBases, settings.Villages)
+        For Each role In {FlagSite.SupplyBase, FlagSite.Village}
+            Dim count = If(role = FlagSite.SupplyBase, insideBases, settings.Villages)
             ' The target for the distance difference. D = 20 gives ±11, so the first pick
             ' favours a hex 11 steps nearer one home than the other.
             Dim parity = If(random.Next(2) = 0, -1, 1) * 0.55 * decisiveDistance
@@ -462,7 +462,7 @@ Public NotInheritable Class ProceduralScenarioClass
                 For Each p In candidates
                     If Not taken.Contains(p) Then
                         Dim graph As Point? = Nothing
-                        If role = FlagSite.Base Then
+                        If role = FlagSite.SupplyBase Then
                             ' A base needs a free land neighbour that is kept clear beside it.
                             For Each rival In HexRulesClass.Neighbors(p)
                                 If land.Contains(rival) AndAlso
@@ -506,7 +506,7 @@ Public NotInheritable Class ProceduralScenarioClass
                     taken.Add(occupyGraph.Value)
                     clear.Add(occupyGraph.Value)
                 End If
-                If role = FlagSite.Base Then
+                If role = FlagSite.SupplyBase Then
                     ' Outposts are neutral with owner 0, while the home bases belong to sides
                     ' 1 and 2. Village identities cycle from 1 to 6.
                     result.Add(New VictoryFlagClass(best.X, best.Y, 0, role, Nothing, $"Outpost {ordinal}"))
@@ -558,7 +558,7 @@ Public NotInheritable Class ProceduralScenarioClass
         Dim ridges = NoiseField(map.Width, map.Height, 5, random)
         Dim roadAt As New HashSet(Of Point)(road)
         For Each point In land
-            map.SetScenarioTerrain(point.X, point.Y, TerrainKind.Field)
+            map.SetScenarioTerrain(point.X, point.Y, TerrainKind.Plains)
             ' Ridges appear only on maps that allow elevation, and only where the score,
             ' blended under loose symmetry, exceeds 0.62.
             If settings.MaxElevation > 0 AndAlso Not clear.Contains(point) AndAlso
@@ -569,7 +569,7 @@ Public NotInheritable Class ProceduralScenarioClass
 
         ' Forest goes to the best-scoring land, away from roads, routes and cleared hexes.
         Dim forest = land.OrderBy(Function(p) settings.MaxElevation = 0 AndAlso
-            map.NaturalTerrainAt(p.X, p.Y) = TerrainKind.Hills).ThenByDescending(
+            map.NaturalTerrainAt(p.X, p.Y) = TerrainKind.Beach).ThenByDescending(
             Function(p) LandscapeScore(field, p) - If(roadAt.Contains(p), 1, 0) -
             If(network.ContainsKey(p), 3, 0) - If(clear.Contains(p), If(network.ContainsKey(p), 4, 12), 0)).
             ThenBy(Function(p) p.Y).ThenBy(Function(p) p.X)

@@ -97,10 +97,10 @@ Public Module ReconRulesClass
         ' Terrain kinds not listed get no threshold, so CanDetectUnits never detects units on
         ' them.
         Select Case terrain
-            Case TerrainKind.Water, TerrainKind.Plains,
-                 TerrainKind.Hills, TerrainKind.SerpentRiver,
-                 TerrainKind.MountainRiver, TerrainKind.Marsh,
-                 TerrainKind.SparseForest, TerrainKind.Pack
+            Case TerrainKind.Sea, TerrainKind.Plains,
+                 TerrainKind.Beach, TerrainKind.CrushedForest,
+                 TerrainKind.River, TerrainKind.Road,
+                 TerrainKind.Bridge, TerrainKind.DestroyedBridge
                 Return OpenTerrainUnitThreshold
             Case TerrainKind.Forest
                 Return ForestUnitThreshold
@@ -123,9 +123,9 @@ Public Module ReconRulesClass
     ''' <see cref="TraceSightLine">eine Linie von Feld zu Feld</see> bis zum Ziel reicht.
     ''' </summary>
     Friend Function HasLineOfSight(map As HexMapData, origin As Point, target As Point) As Boolean
-        ' Contact and Blocked both mean no line of sight. Without knowledge, the whole map counts
+        ' Blocked and RidgeBlocked both mean no line of sight. Without knowledge, the whole map counts
         ' as explored.
-        Return TraceSightLine(map, origin, target) = PlayerSightStatus.LineOfSight
+        Return TraceSightLine(map, origin, target) = PlayerSightStatus.TerrainVisible
     End Function
 
     ''' <summary>
@@ -139,7 +139,7 @@ Public Module ReconRulesClass
 
         ' Both outputs are reset first. obstruction is the nearest hex that stops or grazes the
         ' line, and contactFraction is how far along the line (0 to 1) that happens. The result is
-        ' LineOfSight when nothing meets the line, Blocked on ground, Contact when only canopy is
+        ' TerrainVisible when nothing meets the line, RidgeBlocked on ground, Blocked when only canopy is
         ' grazed, and None when an end is unexplored or the nearest hex met is unexplored.
         obstruction = Nothing
         contactFraction = 1.0
@@ -147,7 +147,7 @@ Public Module ReconRulesClass
            (Not knowledge.IsExplored(origin.X, origin.Y) OrElse
             Not knowledge.IsExplored(target.X, target.Y)) Then
 
-            Return PlayerSightStatus.None
+            Return PlayerSightStatus.UnknownTerrain
         End If
 
         ' Die Linie beginnt auf Augenhöhe des Beobachters und ist eine Linie durch die Mittelpunkte
@@ -162,7 +162,7 @@ Public Module ReconRulesClass
         Dim deltaX As Integer = CenterX(target.X, target.Y) - originX
         Dim deltaY As Integer = target.Y * 3 - originY
 
-        Dim status As PlayerSightStatus = PlayerSightStatus.LineOfSight
+        Dim status As PlayerSightStatus = PlayerSightStatus.TerrainVisible
 
         ' Nur Felder beiderseits der Linie können sie kreuzen.
         Dim firstColumn As Integer = Math.Max(0, Math.Min(origin.X, target.X) - 1)
@@ -230,7 +230,7 @@ Public Module ReconRulesClass
                 ' clear the top, the whole part does.
                 If Math.Min(entryHeight, exitHeight) > top Then Continue For
 
-                Dim shareStatus As PlayerSightStatus = PlayerSightStatus.None
+                Dim shareStatus As PlayerSightStatus = PlayerSightStatus.UnknownTerrain
                 Dim share As Double = entry
                 If passesThrough Then
                     ' The line enters above the top and sinks to it inside the hex, and share is
@@ -240,11 +240,11 @@ Public Module ReconRulesClass
                         share = (top - originElevation) / (targetElevation - originElevation)
                     End If
 
-                    ' Bare ground, or a line entering at or below ground, gives Blocked. A line
-                    ' that first meets canopy above the ground gives Contact.
+                    ' Bare ground, or a line entering at or below ground, gives RidgeBlocked. A line
+                    ' that first meets canopy above the ground gives Blocked.
                     shareStatus = If(top = ground OrElse entryHeight <= ground,
-                                     PlayerSightStatus.Blocked,
-                                     PlayerSightStatus.Contact)
+                                     PlayerSightStatus.RidgeBlocked,
+                                     PlayerSightStatus.Blocked)
                 End If
 
                 ' Keeps the obstruction nearest the observer.
@@ -258,7 +258,7 @@ Public Module ReconRulesClass
 
         ' If the nearest hex met is unexplored, status stays None and the fraction is reported as
         ' the full line.
-        If status = PlayerSightStatus.None Then contactFraction = 1.0
+        If status = PlayerSightStatus.UnknownTerrain Then contactFraction = 1.0
         Return status
     End Function
 

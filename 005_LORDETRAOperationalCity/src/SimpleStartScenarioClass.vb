@@ -45,9 +45,9 @@ Public NotInheritable Class SimpleStartScenarioClass
                     ' with.
                     Case "~"c
                     Case "*"c
-                        oSimMap.SetScenarioTerrain(x, y, TerrainKind.Trees)
+                        oSimMap.SetScenarioTerrain(x, y, TerrainKind.Forest)
                     Case Else
-                        oSimMap.SetScenarioTerrain(x, y, TerrainKind.Bare)
+                        oSimMap.SetScenarioTerrain(x, y, TerrainKind.Plains)
                 End Select
                 ' A '+' cell has already taken Case Else as bare ground, and here it is also
                 ' raised to elevation 1.
@@ -59,11 +59,11 @@ Public NotInheritable Class SimpleStartScenarioClass
         ' Called after the loops, once every cell's terrain and elevation are set.
         oSimMap.SetDefaultSlopes()
         Dim invVictoryFlags = {
-            New VictoryFlagClass(1, 7, 1, FlagSite.Base, VillageIdentity.None, "City Guard Base"),
-            New VictoryFlagClass(18, 7, If(hippoOpponents, 3, 2), FlagSite.Base, VillageIdentity.None, If(hippoOpponents, "Hippo Riders Base", "Wild Pack Base")),
-            New VictoryFlagClass(6, 5, 0, FlagSite.Village, VillageIdentity.WhiteDove, Nothing),
-            New VictoryFlagClass(10, 8, 0, FlagSite.Village, VillageIdentity.Coconut, Nothing),
-            New VictoryFlagClass(13, 5, 0, FlagSite.Village, VillageIdentity.Tangoa, Nothing),
+            New VictoryFlagClass(1, 7, 1, FlagSite.SupplyBase, VillageIdentity.Unnamed, "City Guard Base"),
+            New VictoryFlagClass(18, 7, If(hippoOpponents, 3, 2), FlagSite.SupplyBase, VillageIdentity.Unnamed, If(hippoOpponents, "Hippo Riders Base", "Wild Pack Base")),
+            New VictoryFlagClass(6, 5, 0, FlagSite.Village, VillageIdentity.Kanaki, Nothing),
+            New VictoryFlagClass(10, 8, 0, FlagSite.Village, VillageIdentity.Palmville, Nothing),
+            New VictoryFlagClass(13, 5, 0, FlagSite.Village, VillageIdentity.Pigtown, Nothing),
             New VictoryFlagClass(9, 3, 0, False),
             New VictoryFlagClass(6, 9, 0, False),
             New VictoryFlagClass(13, 9, 0, False)}

@@ -17,14 +17,14 @@ Public NotInheritable Class VictoryFlagClass
     Public ReadOnly Property IsBase As Boolean
         Get
             ' A base is worth 3, and any other site is worth 1.
-            Return Me.Site = FlagSite.Base
+            Return Me.Site = FlagSite.SupplyBase
         End Get
     End Property
 
     Public ReadOnly Property HasBuilding As Boolean
         Get
             ' Any site other than plain ground, bases included, counts as having a building.
-            Return Me.Site <> FlagSite.Ground
+            Return Me.Site <> FlagSite.Field
         End Get
     End Property
 
@@ -52,7 +52,7 @@ Public NotInheritable Class VictoryFlagClass
                    Optional isBase As Boolean = False)
         ' The simple form only chooses between Base and Ground and leaves the village and base
         ' name unset.
-        Me.New(column, row, ownerRegimeId, If(isBase, FlagSite.Base, FlagSite.Ground))
+        Me.New(column, row, ownerRegimeId, If(isBase, FlagSite.SupplyBase, FlagSite.Field))
     End Sub
 
     Public Sub New(column As Integer, row As Integer, ownerRegimeId As Integer,

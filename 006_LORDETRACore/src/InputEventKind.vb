@@ -10,6 +10,8 @@
 ''' MouseWheel           - the mouse wheel has rotated at integer screen coordinates; Delta is positive for scrolling away from the player and negative toward them.
 ''' FocusLost            - the native window has lost input focus.
 ''' MouseCaptureLost     - a native mouse capture has ended.
+''' FocusGained          - the native window has gained input focus.
+''' None                 - no input.
 ''' </summary>
 Public Enum InputEventKind
     ''' <summary>
@@ -24,4 +26,6 @@ Public Enum InputEventKind
     MouseWheel
     FocusLost
     MouseCaptureLost
+    FocusGained
+    None
 End Enum

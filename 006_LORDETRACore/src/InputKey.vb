@@ -13,6 +13,8 @@ Public Enum InputKey
 
     PageUp = 33
     PageDown = 34
+    [End] = 35
+    Home = 36
 
     Left = 37
     Up = 38
