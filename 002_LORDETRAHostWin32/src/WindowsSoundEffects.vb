@@ -3,7 +3,7 @@
 ' while music is opened only when SetMusic changes the track. Load failures reported by any player
 ' are collected in the failed set, which Describe reads to build the status strings Inventory
 ' returns. MediaEnded on the music player drives LoopMusic, so a track repeats until SetMusic
-' switches it or clears it with None.
+' switches it or clears it with Silence.
 Imports System.IO
 Imports System.Windows.Media
 Imports LORDETRA.Core
@@ -24,7 +24,7 @@ Public NotInheritable Class WindowsSoundEffects
 
     Public Sub New()
         AddHandler music.MediaEnded, AddressOf LoopMusic
-        ' Clips get fixed volumes: HitDamage at full volume, HitMissed at 0.84, and every
+        ' Clips get fixed volumes: BoulderImpact at full volume, SplinteringWood at 0.84, and every
         ' other cue at 0.65.
         For Each cue In [Enum].GetValues(GetType(ActionSound)).Cast(Of ActionSound)()
             Dim path As String = SoundPath(cue.ToString())
@@ -32,9 +32,9 @@ Public NotInheritable Class WindowsSoundEffects
             ' The handler is attached before Open, so a load failure raised by this open is
             ' recorded.
             AddHandler player.MediaFailed, AddressOf MediaFailed
-            If cue = ActionSound.HitDamage Then
+            If cue = ActionSound.BoulderImpact Then
                 player.Volume = 1
-            ElseIf cue = ActionSound.HitMissed Then
+            ElseIf cue = ActionSound.SplinteringWood Then
                 player.Volume = 0.84
             Else
                 player.Volume = 0.65
@@ -57,7 +57,7 @@ Public NotInheritable Class WindowsSoundEffects
         Dim res As New List(Of AssetEntry)()
         If songs Then
             For Each track In [Enum].GetValues(GetType(TurnMusic)).Cast(Of TurnMusic)()
-                If track <> TurnMusic.None Then
+                If track <> TurnMusic.Silence Then
                     ' Only the current track gets a player; every other track is described as
                     ' On demand.
                     res.Add(Describe(track.ToString(), If(track = currentTrack, music, Nothing)))
@@ -103,7 +103,7 @@ Public NotInheritable Class WindowsSoundEffects
         ' Clears a failure left by the previous track so it is not reported against the new
         ' one.
         failed.Remove(music)
-        If track <> TurnMusic.None Then
+        If track <> TurnMusic.Silence Then
             Dim path As String = SoundPath(track.ToString())
             music.Open(New Uri(path, UriKind.Absolute))
             music.Volume = MusicVolume
@@ -112,7 +112,7 @@ Public NotInheritable Class WindowsSoundEffects
     End Sub
 
     Private Sub LoopMusic(sender As Object, e As EventArgs)
-        If currentTrack <> TurnMusic.None Then
+        If currentTrack <> TurnMusic.Silence Then
             music.Position = TimeSpan.Zero
             music.Play()
         End If

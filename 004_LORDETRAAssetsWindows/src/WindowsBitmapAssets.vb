@@ -903,7 +903,7 @@ Inherits LORDETRA.Core.ArtworkServiceBase
                 For y = 0 To image.Height - 1
                     For x = 0 To image.Width - 1
                         Dim offset = x * 4
-                        Dim alpha = mask.CoverageAt(x, y) * color.A \ 255
+                        Dim alpha = CInt(mask.CoverageAt(x, y)) * color.A \ 255
                         row(offset) = CByte(color.B * alpha \ 255)
                         row(offset + 1) = CByte(color.G * alpha \ 255)
                         row(offset + 2) = CByte(color.R * alpha \ 255)

@@ -140,7 +140,7 @@ Public Module ReconRulesClass
         ' Both outputs are reset first. obstruction is the nearest hex that stops or grazes the
         ' line, and contactFraction is how far along the line (0 to 1) that happens. The result is
         ' TerrainVisible when nothing meets the line, RidgeBlocked on ground, Blocked when only canopy is
-        ' grazed, and None when an end is unexplored or the nearest hex met is unexplored.
+        ' grazed, and UnknownTerrain when an end is unexplored or the nearest hex met is unexplored.
         obstruction = Nothing
         contactFraction = 1.0
         If knowledge IsNot Nothing AndAlso
@@ -256,7 +256,7 @@ Public Module ReconRulesClass
             Next
         Next
 
-        ' If the nearest hex met is unexplored, status stays None and the fraction is reported as
+        ' If the nearest hex met is unexplored, status stays UnknownTerrain and the fraction is reported as
         ' the full line.
         If status = PlayerSightStatus.UnknownTerrain Then contactFraction = 1.0
         Return status

@@ -66,7 +66,7 @@ Public NotInheritable Class WindowsMemoryMeter
             If entries.Count = 2 Then entries.Add(New AssetEntry("GPU counters unavailable",
                                                                  "Windows reported no hardware adapter.",
                                                                  "", Nothing, ""))
-        Catch ex As SharpDXException
+        Catch ex As Exception When TypeOf ex Is SharpDXException OrElse TypeOf ex Is DllNotFoundException
             ' This catches failures in creating the factory or enumerating adapters. Entries
             ' already added for earlier adapters stay in the list.
             entries.Add(New AssetEntry("GPU counters unavailable",
