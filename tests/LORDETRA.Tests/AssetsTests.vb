@@ -1,29 +1,4 @@
 Public Class AssetsTests
-    ''' <summary>Draws onto a bitmap through GDI+, as a window's frame canvas does.</summary>
-    Private NotInheritable Class CanvasTarget
-        Inherits BitmapDrawTargetBase
-        Private ReadOnly canvas As Graphics
-        Private ReadOnly clips As New Stack(Of Region)()
-        Public Sub New(image As Bitmap)
-            canvas = Graphics.FromImage(image)
-            canvas.InterpolationMode = Drawing2D.InterpolationMode.NearestNeighbor
-            canvas.PixelOffsetMode = Drawing2D.PixelOffsetMode.Half
-        End Sub
-        Public Overrides Sub Clear(color As Color)
-            canvas.Clear(color)
-        End Sub
-        Public Overrides Sub DrawBitmap(image As Bitmap, destination As Rectangle, Optional opacity As Single = 1)
-            WindowsDrawing.DrawGdiBitmap(canvas, image, destination, opacity)
-        End Sub
-        Public Overrides Sub PushClip(bounds As Rectangle)
-            clips.Push(canvas.Clip)
-            canvas.SetClip(bounds, Drawing2D.CombineMode.Intersect)
-        End Sub
-        Public Overrides Sub PopClip()
-            canvas.Clip = clips.Pop()
-        End Sub
-    End Class
-
     Private Shared ReadOnly Assets As New Lazy(Of WindowsBitmapAssets)(Function() New WindowsBitmapAssets(IO.Path.Combine(IO.Path.GetTempPath(), "LORDETRA.Tests.Art")))
 
     <Fact>
@@ -36,7 +11,7 @@ Public Class AssetsTests
         batch.DrawSprite(TerrainArt.TileSprite(0, TerrainKind.Plains), New Rectangle(0, 100, 128, 128))
         batch.DrawText("LORDETRA", New Point(140, 10), "Arial", 20, Color.White)
         Using image As New Bitmap(300, 240)
-            WindowsDrawing.Replay(batch, New CanvasTarget(image), Assets.Value)
+            WindowsDrawing.Replay(batch, New FrameCanvas(image, Assets.Value), Assets.Value)
             Dim filled = image.GetPixel(60, 50)
             Assert.True(filled.R > 64 AndAlso filled.G = 0 AndAlso filled.B = 0)
             Assert.Equal(Color.Black.ToArgb(), image.GetPixel(60, 70).ToArgb())
