@@ -22,8 +22,8 @@ Public Module DayCycle
         Return CType(((Math.Max(1, round) - 1) Mod 8 + CInt(startingPhase)) Mod 8, DayPhase)
     End Function
     Public Function IsNight(phase As DayPhase) As Boolean
-        ' Ordinal comparison, so Midnight and every enum member declared after it count as night.
-        Return phase >= DayPhase.Midnight
+        ' Ordinal comparison, so Evening and every enum member declared after it count as night.
+        Return phase >= DayPhase.Evening
     End Function
 
     ''' <summary>Display name for a phase.</summary>

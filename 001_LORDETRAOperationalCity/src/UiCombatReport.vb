@@ -100,7 +100,7 @@ Public NotInheritable Class UiCombatReport : Inherits UiHappening
         ' UnitId is 0. Array.AsReadOnly wraps the figure arrays without copying, so later
         ' changes to them show through, and a null array throws ArgumentNullException. Rolls
         ' are copied into a new list, so the source sequence is enumerated once here.
-        MyBase.New(0) : Me.AttackerName = attackerName : Me.DefenderName = defenderName : Me.IsIntercept = isIntercept : Me.AttackerLosses = attackerLosses : Me.DefenderLosses = defenderLosses : Me.Attackers = Array.AsReadOnly(attackers) : Me.Defenders = Array.AsReadOnly(defenders) : Me.AttackerGround = If(attackerGround, New CombatGround(TerrainKind.CrushedForest, FlagSite.Field, VillageIdentity.Unnamed, 0, Nothing)) : Me.DefenderGround = If(defenderGround, New CombatGround(TerrainKind.CrushedForest, FlagSite.Field, VillageIdentity.Unnamed, 0, Nothing)) : Rolls = (New List(Of CombatRollView)(rolls)).AsReadOnly()
+        MyBase.New(0) : Me.AttackerName = attackerName : Me.DefenderName = defenderName : Me.IsIntercept = isIntercept : Me.AttackerLosses = attackerLosses : Me.DefenderLosses = defenderLosses : Me.Attackers = Array.AsReadOnly(attackers) : Me.Defenders = Array.AsReadOnly(defenders) : Me.AttackerGround = If(attackerGround, New CombatGround(TerrainKind.CrushedForest, FlagSite.Field, VillageIdentity.Unnamed, 0, Nothing)) : Me.DefenderGround = If(defenderGround, New CombatGround(TerrainKind.CrushedForest, FlagSite.Field, VillageIdentity.Unnamed, 0, Nothing)) : Me.Rolls = (New List(Of CombatRollView)(rolls)).AsReadOnly()
     End Sub
     Public ReadOnly AttackerName As String
     Public ReadOnly DefenderName As String

@@ -223,7 +223,7 @@ Friend NotInheritable Class GuardCampaignScenario
                 enemyFlagName = "Pearl Quay"
                 ' Story 9 also lands a kind-1 player unit of count 2 across the water at column
                 ' 12, row 9, a road cell beside the neutral village there.
-                startPhase = DayPhase.Midnight
+                startPhase = DayPhase.Evening
                 addUnit(1, 1, 3, 9, 5)
                 addUnit(1, 1, 3, 8, 5)
                 addUnit(1, 1, 3, 7, 4)

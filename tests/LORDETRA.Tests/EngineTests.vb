@@ -79,4 +79,34 @@ Public Class EngineTests
         Assert.Contains(view.Units, Function(u) u.PlayerId = view.CurrentPlayerId)
         Assert.Equal(preview.FlagsToWin, view.FlagsToWin)
     End Sub
+
+    <Fact>
+    Public Sub AttackReportCarriesItsRolls()
+        Dim session = New OperationalCityGameEngine().OpenPlayerSession()
+        session.StartCampaignMission(6)
+        Dim view = session.RequestPlayerView()
+        Dim order = (From a In view.Units Where a.PlayerId = view.CurrentPlayerId
+                     From b In view.Units Where b.PlayerId <> view.CurrentPlayerId
+                     Select UnitOrderClass.Attack(a.Id, b.Position.X, b.Position.Y)).
+            First(Function(o) session.RequestOrderPreview(o).Succeeded)
+        Dim result = session.SubmitOrder(order)
+        Assert.True(result.Succeeded, result.Message)
+        Assert.NotEmpty(result.UiHappenings.OfType(Of UiCombatReport)().First().Rolls)
+    End Sub
+
+    <Fact>
+    Public Sub EveningCapsGuardSightAtOneHex()
+        Dim session = New OperationalCityGameEngine().OpenPlayerSession()
+        session.StartCampaignMission(7)
+        Dim view = session.RequestPlayerView()
+        Assert.Equal(DayPhase.Evening, view.Phase)
+        Dim own = view.Units.Where(Function(u) u.PlayerId = view.CurrentPlayerId).Select(Function(u) u.Position).ToList()
+        For x = 0 To view.Map.Width - 1
+            For y = 0 To view.Map.Height - 1
+                Dim cell As New Point(x, y)
+                Dim seen = view.Map.GetHexVisibility(x, y) >= PlayerHexVisibility.TerrainVisible
+                Assert.Equal(own.Any(Function(p) HexRulesClass.Distance(p, cell) <= 1), seen)
+            Next
+        Next
+    End Sub
 End Class
