@@ -39,6 +39,8 @@ Friend NotInheritable Class IntroUnitCard
         End If
 
         ' Fixed strength and weakness texts, chosen by sprite set id.
+        Me.strength = String.Empty
+        Me.weakness = String.Empty
         Select Case kind.SpriteSetId
             Case 17
                 Me.strength = "Ranged fire and garrison duty."
@@ -70,8 +72,7 @@ Friend NotInheritable Class IntroUnitCard
             Case 11
                 Me.strength = "Crushes forest as it advances."
                 Me.weakness = "Slow and limited to melee."
-            ' For these ids and any id not listed, strength and weakness keep whatever values they
-            ' already held.
+            ' For these ids and any id not listed, strength and weakness stay empty.
             Case 13, 14, 15
         End Select
     End Sub
