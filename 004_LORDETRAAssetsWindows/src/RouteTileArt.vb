@@ -203,7 +203,7 @@ Friend Module RouteTileArt
                     If(TerrainArt.RiverChannel(kind), RiverDistance(x, y, rivers, mouth), 999)
                 Dim across As Double =
                     If(TerrainArt.CarriesRoad(kind) OrElse kind = TerrainKind.DestroyedBridge,
-                       SpokeDistance(x - 63.5, y - 63.5, roads, Nothing, variation), 999)
+                       SpokeDistance(x - 63.5, y - 63.5, roads, Nothing, If(TerrainArt.RiverChannel(kind), -1, variation)), 999)
                 ' A candidate is rejected if it sits on the road (under 11), in sand or water
                 ' (under 30), far from both bank and road edge, or within 9 by 6 of another tuft.
                 ' On non-river tiles bank is 999, so tufts only line road edges between 11 and 14.
