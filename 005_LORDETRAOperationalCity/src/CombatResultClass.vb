@@ -111,7 +111,7 @@ Public NotInheritable Class CombatResultClass
         ' the hit sum covers 6 attack-target pairs and is divided by 6.
         If Me.HasAttackingShooter Then
             Me.EffectiveAttack = attack / attackCount
-            Me.HitProbability = pHit / (CDbl(attackCount) * CDbl(defenders.Count))
+            If defenders.Count > 0I Then Me.HitProbability = pHit / (CDbl(attackCount) * CDbl(defenders.Count))
         End If
     End Sub
 
