@@ -306,8 +306,8 @@ Public NotInheritable Class FirstScenarioClass
     End If
     If monstrosaurusPosition.HasValue Then
       Dim monstrosaurusType = unitTypes(FirstScenarioClass.MonstrosaurusType)
-      ' The monstrosaurus always gets regime 2, even in the hippo branch.
-      units.Add(CreateUnit(PatrolCutterType, monstrosaurusType.Name, DogRegime, monstrosaurusType,
+      ' The monstrosaurus gets regime 3 in the hippo branch and regime 2 otherwise.
+      units.Add(CreateUnit(PatrolCutterType, monstrosaurusType.Name, If(hippoOpponents, 3, DogRegime), monstrosaurusType,
                            monstrosaurusPosition.Value, 1, nextIndividualId))
     End If
     Return New GameDataClass(map, players, regimes, unitTypes.Values, units, InfantryPlayer, flags, flagsToWin)
