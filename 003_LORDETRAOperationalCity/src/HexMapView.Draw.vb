@@ -754,7 +754,7 @@ Partial Friend NotInheritable Class HexMapView
                         If (bankEdges(column, row) And (1 << edge)) <> 0 Then
                             Dim neighbor = TerrainArt.NeighborAcrossEdge(column, row, edge)
                             Dim neighborEdge = (edge + 3) Mod 6
-                            batch.DrawPrismSprite(1074807430 + ShoreCode(neighbor.X, neighbor.Y, neighborEdge), tile, shape)
+                            batch.DrawPrismSprite(TerrainArt.FirstShoreBank + ShoreCode(neighbor.X, neighbor.Y, neighborEdge), tile, shape)
                         End If
                     Next
                 End If
@@ -764,14 +764,14 @@ Partial Friend NotInheritable Class HexMapView
                 If rocks <> 0 Then
                     For edge = 0 To 5
                         If (rocks And (1 << edge)) <> 0 Then
-                            batch.DrawSprite(1074807374 + ShoreCode(column, row, edge), tile)
+                            batch.DrawSprite(TerrainArt.FirstShoreRocks + ShoreCode(column, row, edge), tile)
                         End If
                     Next
                 End If
                 If cellTerrain = TerrainKind.Sea AndAlso seaPaint(column, row).ShoreEdges <> 0 Then
                     For edge = 0 To 5
                         If (seaPaint(column, row).ShoreEdges And (1 << edge)) <> 0 Then
-                            batch.DrawSprite(1074807971 + ShoreCode(column, row, edge), tile)
+                            batch.DrawSprite(TerrainArt.FirstCoastWash + ShoreCode(column, row, edge), tile)
                         End If
                     Next
                 End If
@@ -821,12 +821,12 @@ Partial Friend NotInheritable Class HexMapView
         Next
 
         ' A sea cell with a mouth on edge 2 gets mouthMask 4 added to its base number.
-        If kind = TerrainKind.Sea Then Return If(mouthMask = 0, 0, 1074807310 + mouthMask)
+        If kind = TerrainKind.Sea Then Return If(mouthMask = 0, 0, TerrainArt.FirstMouthPlume + mouthMask)
         If kind = TerrainKind.River Then
             Dim mouth = MouthEdge(New Point(column, row), width, height, terrainAt)
             ' Every river mask is below 64, so mouth × 64 + riverMask gives a distinct number
             ' for each mouth and mask pair.
-            If mouth >= 0 Then Return 1074806926 + mouth * 64 + riverMask
+            If mouth >= 0 Then Return TerrainArt.FirstEstuary + mouth * 64 + riverMask
         End If
         If kind = TerrainKind.Road Then Return TerrainArt.DirtRoadSprite(roadLinks And roadMask, column, row)
         Return TerrainArt.RouteSprite(kind, riverMask, roadLinks And roadMask)
@@ -1331,14 +1331,14 @@ Partial Friend NotInheritable Class HexMapView
         Next
 
         Dim result As WaterLayers
-        result.Bed = 1074807454 + shallowest
+        result.Bed = TerrainArt.FirstSeaBed + shallowest
         result.ShoreEdges = shore
         For depth = shallowest + 1 To deepest
             Dim deepEdges = If(center >= depth, 64, 0)
             For edge = 0 To 5
                 If neighborDepths(edge) >= depth Then deepEdges = deepEdges Or (1 << edge)
             Next
-            Dim layer = 1074807459 + (depth - 1) * 128 + deepEdges
+            Dim layer = TerrainArt.FirstDepthFade + (depth - 1) * 128 + deepEdges
             If depth = shallowest + 1 Then result.FirstFade = layer Else result.SecondFade = layer
         Next
         Return result
@@ -1374,7 +1374,7 @@ Partial Friend NotInheritable Class HexMapView
                 Dim width = Math.Max(2, geometry.ScalePixels(12 + ((seed >> (2 * patch)) And 7)))
                 Dim height = Math.Max(2, width * 2 \ 3)
                 Dim lower = tile.Y + geometry.ScalePixels(CInt(Math.Round(localY + shape.DropAt(localX, localY))))
-                batch.DrawSprite(1074806790 + ((seed + patch) And 3), New Rectangle(tile.X + geometry.ScalePixels(CInt(Math.Round(localX))) - width \ 2, lower - height + 1, width, height))
+                batch.DrawSprite(TerrainArt.FirstGrassTuft + ((seed + patch) And 3), New Rectangle(tile.X + geometry.ScalePixels(CInt(Math.Round(localX))) - width \ 2, lower - height + 1, width, height))
             Next
         Next
     End Sub
@@ -1447,7 +1447,7 @@ Partial Friend NotInheritable Class HexMapView
         Dim fade = Math.Min(1, Math.Min(visitProgress, highDuration - visitProgress) * 5)
         Dim drawSize = Math.Max(1, geometry.ScalePixels(CInt(Math.Round(spriteSize * fade))))
         ' Sprites come four frames per direction, with two directions per kind.
-        Dim spriteId = 1074807398 + ((CInt(kind) * 2 + If(fromLeft = 1, 1, 0)) * 4 + frame)
+        Dim spriteId = TerrainArt.FirstWildlife + ((CInt(kind) * 2 + If(fromLeft = 1, 1, 0)) * 4 + frame)
         wildlife.Add(New LandscapeActor With {.IsWildlife = True, .Layer = spriteId, .Depth = screenY, .Bounds = New Rectangle(screenX - drawSize \ 2, screenY - geometry.ScalePixels(CInt(Math.Round(altitude))) - drawSize, drawSize, drawSize)})
     End Sub
 
@@ -1500,7 +1500,7 @@ Partial Friend NotInheritable Class HexMapView
         Dim width = Math.Max(1, geometry.ScalePixels(CInt(Math.Round(20 * fade))))
         Dim faceFacing = If(fromEast = 1, endX >= startX, endX < startX)
         ' Fish use the fourth pair of direction rows after the land animals, four frames each.
-        Dim spriteId = 1074807398 + ((6 + If(faceFacing, 1, 0)) * 4 + frame)
+        Dim spriteId = TerrainArt.FirstWildlife + ((6 + If(faceFacing, 1, 0)) * 4 + frame)
         Dim depth = tile.Y + geometry.ScalePixels(CInt(Math.Round(localY)))
         wildlife.Add(New LandscapeActor With {.IsWildlife = True, .Layer = spriteId, .Depth = depth, .Bounds = New Rectangle(tile.X + geometry.ScalePixels(CInt(Math.Round(localX))) - width \ 2, depth - geometry.ScalePixels(CInt(Math.Round(lift))) - width \ 2, width, width)})
     End Sub

@@ -22,9 +22,9 @@ Friend Module GrassTileArt
             Dim filePath = Path.Combine(directory, sheetName)
             Dim origin As String = Nothing
             Dim frames = AnimationSheet.LoadOrBuild(filePath, rebuild, Function() If(miniBush, AnimationSheet.ShippedPlantFrames(sheetName), AnimationSheet.CreateFrames(4, Function(silhouette, first) PaintTuft(silhouette, flowers))), origin)
-            ' Grass gets codes 1074806790 to +3 and flowers +4 to +7, the codes PaintPatch uses.
+            ' Grass gets codes FirstGrassTuft to +3 and flowers +4 to +7, the codes PaintPatch uses.
             ' Mini-bush gets its own block of four.
-            Dim frameCode = If(miniBush, 1074806894, 1074806790 + index * 4)
+            Dim frameCode = If(miniBush, TerrainArt.FirstMiniBush, TerrainArt.FirstGrassTuft + index * 4)
             For animationFrame = 0 To 3
                 ' Each of the four codes gets a bitmap. A shorter sheet repeats frames by modulo,
                 ' and each repeat is a clone; with three frames, code +3 gets a clone of frame 0.
@@ -144,13 +144,13 @@ Friend Module GrassTileArt
                 ' Near the pebble, a flower tile may use the flower frame of pebbleVariant, with
                 ' odds of one in four on Dry and one in two elsewhere. Otherwise it uses a random
                 ' plain grass frame.
-                Dim frame = 1074806790 + If(pebbleBelongsHere, 4 + pebbleVariant, rng.Next(4))
+                Dim frame = TerrainArt.FirstGrassTuft + If(pebbleBelongsHere, 4 + pebbleVariant, rng.Next(4))
                 If dryFlowerSource Then
                     ' A mini-bush within squared distance 75, about 8.7 pixels, of an earlier one
                     ' is redrawn.
                     If dryFlowerCentres.Exists(Function(p) (p.X - centreX) ^ 2 + (p.Y - baseY) ^ 2 < 75) Then Continue While
                     dryFlowerCentres.Add(New Point(centreX, baseY))
-                    frame = 1074806894 + rng.Next(4)
+                    frame = TerrainArt.FirstMiniBush + rng.Next(4)
                 End If
                 sprites.Add((frame, bounds))
             End While

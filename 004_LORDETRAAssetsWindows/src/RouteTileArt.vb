@@ -214,7 +214,7 @@ Friend Module RouteTileArt
                 ' Sizes run from 8 to 14 wide and 5 to 9 tall, with the base 2 pixels below y.
                 Dim size As Integer = rng.Next(8, 15)
                 Dim height As Integer = size * 2 \ 3
-                canvas.DrawImage(sprite(1074806790 + rng.Next(4)),
+                canvas.DrawImage(sprite(TerrainArt.FirstGrassTuft + rng.Next(4)),
                                  New Rectangle(x - size \ 2, y - height + 2, size, height))
                 placed.Add(New Point(x, y))
                 ' This places at most 11 tufts from at most 240 tries, and fewer when most tries
@@ -279,8 +279,8 @@ Friend Module RouteTileArt
     ''' fan of water spreading inward from each edge in the strip's mask over the base sand.</summary>
     Friend Function PaintEstuary(id As Integer, sprite As Func(Of Integer, Bitmap)) As Bitmap
         ' The 384 ids below the strip start are 6 mouth edges × 64 river masks.
-        If id < 1074807310 Then
-            Dim options As Integer = id - 1074806926
+        If id < TerrainArt.FirstMouthPlume Then
+            Dim options As Integer = id - TerrainArt.FirstEstuary
             Dim connectivity As Integer = options \ 64
             ' For example, options 129 gives connectivity 2 and low bits 1. That makes river mask
             ' 5, code 320 and mouth edge 2, and the mouth edge is always added to the river mask.
@@ -288,7 +288,7 @@ Friend Module RouteTileArt
         End If
 
         Dim land() As Integer = TerrainTileBuilder.ReadPixels(sprite(TerrainArt.TileSprite(0, TerrainKind.Beach)))
-        Dim strip As Integer = id - 1074807310
+        Dim strip As Integer = id - TerrainArt.FirstMouthPlume
         Dim image As New Bitmap(128, 128, PixelFormat.Format32bppArgb)
         Dim g As New HexTileGeometry(0)
         For edge = 0 To 5

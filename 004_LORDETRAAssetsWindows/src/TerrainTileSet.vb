@@ -113,7 +113,7 @@ Public NotInheritable Class TerrainTileSet
     Friend Sub PrepareWaterPalette()
         ' The ramp is sampled from the first sea bed tile (offset 0 of the sea bed range),
         ' rendering it through GetBitmap if needed.
-        waterColors = TerrainTileBuilder.SampleSeaColors(GetBitmap(1074807454))
+        waterColors = TerrainTileBuilder.SampleSeaColors(GetBitmap(TerrainArt.FirstSeaBed))
         waterPaletteImage = TerrainTileBuilder.CreateWaterPalette(waterColors)
     End Sub
 
@@ -143,28 +143,28 @@ Public NotInheritable Class TerrainTileSet
         If blendedGround.TryGetValue(spriteId, image) Then Return image
 
         ' Shore rocks and wildlife details.
-        If spriteId >= 1074807374 AndAlso spriteId < 1074807430 Then
+        If spriteId >= TerrainArt.FirstShoreRocks AndAlso spriteId < TerrainArt.FirstShoreBank Then
             ' For example, offset 5 into the shore range gives ShoreRocks(5), while base plus 3 of
             ' the second range gives Wildlife(3); the first range covers 24 ids and the second 32.
-            image = If(spriteId < 1074807398,
-                MapDetailArt.ShoreRocks(spriteId - 1074807374),
-                MapDetailArt.Wildlife(spriteId - 1074807398))
+            image = If(spriteId < TerrainArt.FirstWildlife,
+                MapDetailArt.ShoreRocks(spriteId - TerrainArt.FirstShoreRocks),
+                MapDetailArt.Wildlife(spriteId - TerrainArt.FirstWildlife))
             bitmaps.Add(spriteId, image)
             Return image
         End If
 
         If TerrainArt.IsShoreBank(spriteId) Then
-            image = MapDetailArt.ShoreBank(spriteId - 1074807430)
-        ElseIf spriteId >= 1074807454 AndAlso spriteId < 1074807459 Then
+            image = MapDetailArt.ShoreBank(spriteId - TerrainArt.FirstShoreBank)
+        ElseIf spriteId >= TerrainArt.FirstSeaBed AndAlso spriteId < TerrainArt.FirstDepthFade Then
             ' Sea bed tiles.
-            image = TerrainTileBuilder.SeaBed(spriteId - 1074807454, Tile(0, TerrainKind.Sea), Tile(0, TerrainKind.Beach))
-        ElseIf spriteId >= 1074807459 AndAlso spriteId < 1074807971 Then
+            image = TerrainTileBuilder.SeaBed(spriteId - TerrainArt.FirstSeaBed, Tile(0, TerrainKind.Sea), Tile(0, TerrainKind.Beach))
+        ElseIf spriteId >= TerrainArt.FirstDepthFade AndAlso spriteId < TerrainArt.PastDepthFade Then
             ' Depth fades of the water patterns.
-            Dim fadedSpriteId = spriteId - 1074807459
+            Dim fadedSpriteId = spriteId - TerrainArt.FirstDepthFade
             ' For example, spriteId base plus 130 gives fadedSpriteId 130, so it fades the sea bed
-            ' tile at 1074807455 + 1 with step 2; the 512 ids map onto four source tiles with
+            ' tile at FirstSeaBed + 2 with step 2; the 512 ids map onto four source tiles with
             ' steps 0 to 127 each.
-            image = TerrainTileBuilder.DepthFade(GetBitmap(1074807455 + fadedSpriteId \ 128), fadedSpriteId And 127)
+            image = TerrainTileBuilder.DepthFade(GetBitmap(TerrainArt.FirstSeaBed + 1 + fadedSpriteId \ 128), fadedSpriteId And 127)
         End If
 
         ' image is set only by one of the three branches above; otherwise it stays Nothing and the
@@ -178,7 +178,7 @@ Public NotInheritable Class TerrainTileSet
         If TerrainArt.IsGrassPatch(spriteId) Then
             ' Passing GetBitmap lets the painter fetch, and so recursively render, whatever other
             ' sprites it needs.
-            image = GrassTileArt.PaintPatch(spriteId - 1074806798, AddressOf GetBitmap)
+            image = GrassTileArt.PaintPatch(spriteId - TerrainArt.FirstGrassPatch, AddressOf GetBitmap)
             bitmaps.Add(spriteId, image)
             Return image
         End If
@@ -192,8 +192,8 @@ Public NotInheritable Class TerrainTileSet
 
         ' Procedural route tiles.
         If TerrainArt.IsRouteSprite(spriteId) Then
-            ' Route identifiers are converted to offsets from 1074790400 before painting.
-            image = RouteTileArt.Paint(spriteId - 1074790400, AddressOf GetBitmap, -1)
+            ' Route identifiers are converted to offsets from FirstRouteSprite before painting.
+            image = RouteTileArt.Paint(spriteId - TerrainArt.FirstRouteSprite, AddressOf GetBitmap, -1)
             bitmaps.Add(spriteId, image)
             Return image
         End If
@@ -234,16 +234,16 @@ Public NotInheritable Class TerrainTileSet
         End If
 
         If TerrainArt.IsWaterSprite(spriteId) Then
-            Dim pattern = spriteId - 410
+            Dim pattern = spriteId - TerrainArt.FirstWaterSpriteId
 
-            ' Ids at or above 1074807971 sit past the depth fade range and become coast wash
+            ' Ids at or above FirstCoastWash sit past the depth fade range and become coast wash
             ' tiles; lower water ids become patterns.
-            If spriteId >= 1074807971 Then
-                image = TerrainTileBuilder.CreateCoastWash(spriteId - 1074807971)
+            If spriteId >= TerrainArt.FirstCoastWash Then
+                image = TerrainTileBuilder.CreateCoastWash(spriteId - TerrainArt.FirstCoastWash)
             Else
                 ' The pattern is coloured with waterColors, which PrepareWaterPalette sets, so
                 ' that call needs to come first.
-                image = TerrainTileBuilder.CreateWaterPattern(pattern, GetBitmap(1074807454), waterColors)
+                image = TerrainTileBuilder.CreateWaterPattern(pattern, GetBitmap(TerrainArt.FirstSeaBed), waterColors)
             End If
 
             bitmaps.Add(spriteId, image)
