@@ -664,7 +664,7 @@ Public Module UnitArt
         ' negatives from OriginalSpriteId. Odd negatives fail because Visual Basic's Mod gives -1
         ' for them.
         Return spriteId >= 12 AndAlso spriteId <= LastSpriteId OrElse
-            (spriteId >= 1048576 AndAlso spriteId < 1073741824) OrElse
+            (spriteId >= FirstLeaderFrameId AndAlso spriteId < PastLeaderFrameIds) OrElse
             spriteId Mod 2 = 0 AndAlso spriteId < 0
     End Function
 End Module
