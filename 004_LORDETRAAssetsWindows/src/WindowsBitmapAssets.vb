@@ -451,11 +451,11 @@ Inherits LORDETRA.Core.ArtworkServiceBase
                 If (value And &HFF000000) = 0 Then
                     Indices(i) = TransparentWaterIndex
                 Else
-                    ' The index is green x 256 + blue, using the bytes as extracted here; green 3
-                    ' and blue 10 give 778, row 3 column 10 of the palette.
-                    Dim blue = (value >> 16) And &HFF
-                    Dim green = (value >> 8) And &HFF
-                    Indices(i) = CUShort(green * PaletteColumns + blue)
+                    ' The index is row x 256 + column: the pattern keeps the palette column in
+                    ' bits 16 to 23 and the row in bits 8 to 15, so row 3 and column 10 give 778.
+                    Dim column = (value >> 16) And &HFF
+                    Dim row = (value >> 8) And &HFF
+                    Indices(i) = CUShort(row * PaletteColumns + column)
                 End If
             Next
             ' The output bitmap is allocated once and overwritten in place for each new phase.
