@@ -41,42 +41,40 @@ Public NotInheritable Class FirstScenarioClass
 #Region "Creation of standard game data"
 
   Public Overrides Function CreateGameData() As GameDataClass
-    ' The type constants are used here as plain numbers, so PatrolCutterType gives the point (25,
-    ' 12).
-    Dim mapData As New HexMapData(MapSeed, New Point(25, PatrolCutterType), True, True)
+    Dim mapData As New HexMapData(MapSeed, New Point(25, 12), True, True)
     Dim infantryPositions = {
-      New Point(23, CoilGunType), New Point(22, PatrolCutterType), New Point(23, ReedBargeType)
+      New Point(23, 10), New Point(22, 12), New Point(23, 15)
     }
     Dim dogPositions = {
-      New Point(26, CoilGunType), New Point(27, PatrolCutterType), New Point(26, ReptiloidOrcaType),
-      New Point(27, TuskRamType)
+      New Point(26, 10), New Point(27, 12), New Point(26, 14),
+      New Point(27, 16)
     }
     Dim flags As New List(Of VictoryFlagClass)
     ' The loop variable goes into the first (x) argument, so this turns tiles (24,11), (25,11) and
     ' (26,11) into forest.
     For y = 24 To 26 Step +1
-      mapData.SetScenarioTerrain(y, LandingCraftType, TerrainKind.Forest)
+      mapData.SetScenarioTerrain(y, 11, TerrainKind.Forest)
     Next
     ' Must run after the forest above is placed, or those tiles would not be considered; it runs
     ' before the base tiles below are forced to plain, so they end up plain whatever it does.
     OpenForestPassages(mapData)
     ' Clears the tiles (19,14) and (31,16) that carry the two House flags added below.
-    mapData.SetScenarioTerrain(19, ReptiloidOrcaType, TerrainKind.Plains)
-    mapData.SetScenarioTerrain(31, TuskRamType, TerrainKind.Plains)
+    mapData.SetScenarioTerrain(19, 14, TerrainKind.Plains)
+    mapData.SetScenarioTerrain(31, 16, TerrainKind.Plains)
     ' Ordinary flags at (21,11) and (19,12) for player 1 and at (29,11) and (32,10) for player 2.
-    flags.Add(New VictoryFlagClass(21, LandingCraftType, InfantryPlayer, False))
-    flags.Add(New VictoryFlagClass(19, PatrolCutterType, InfantryPlayer, False))
-    flags.Add(New VictoryFlagClass(29, LandingCraftType, DogPlayer, False))
-    flags.Add(New VictoryFlagClass(32, CoilGunType, DogPlayer, False))
-    flags.Add(New VictoryFlagClass(19, ReptiloidOrcaType, InfantryPlayer, FlagSite.Village,
+    flags.Add(New VictoryFlagClass(21, 11, InfantryPlayer, False))
+    flags.Add(New VictoryFlagClass(19, 12, InfantryPlayer, False))
+    flags.Add(New VictoryFlagClass(29, 11, DogPlayer, False))
+    flags.Add(New VictoryFlagClass(32, 10, DogPlayer, False))
+    flags.Add(New VictoryFlagClass(19, 14, InfantryPlayer, FlagSite.Village,
                                    CType(0, VillageIdentity), "City Guard Base"))
-    flags.Add(New VictoryFlagClass(31, TuskRamType, DogPlayer, FlagSite.Village,
+    flags.Add(New VictoryFlagClass(31, 16, DogPlayer, FlagSite.Village,
                                    CType(0, VillageIdentity), "Wild Pack Base"))
 
     ' The first point is (14,21). The loop pairs each location with villageIds by index, so
     ' villageIds must have at least as many entries as this array.
     Dim villageFlagLocations = {
-        New Point(ReptiloidOrcaType, 21), New Point(25, 19), New Point(35, 22),
+        New Point(14, 21), New Point(25, 19), New Point(35, 22),
         New Point(19, 33), New Point(30, 35), New Point(25, 27)
       }
     Dim villageIds() As VillageIdentity = {
@@ -96,8 +94,8 @@ Public NotInheritable Class FirstScenarioClass
     ' Passes the truck at (20,12), the condor at (30,8), 100 AP, named leaders, the monstrosaurus
     ' at (32,14) and 9 flags to win, out of the 12 flags built above.
     Dim gameData = CreateEncounter(mapData, infantryPositions, dogPositions,
-                                   New Point(20, PatrolCutterType), New Point(30, 8), 100, flags, True,
-                                   New Point(32, ReptiloidOrcaType), 9)
+                                   New Point(20, 12), New Point(30, 8), 100, flags, True,
+                                   New Point(32, 14), 9)
 
     Dim monstrosaurusLookout = New Point(26, 32)
     For y = 0 To mapData.Height - 1 Step +1
@@ -130,8 +128,8 @@ Public NotInheritable Class FirstScenarioClass
           ' Adding the modulus before Mod keeps shifted values as low as -3 non-negative, because
           ' VB's Mod returns negative results for negative operands. Example: at (0,0) both
           ' offsets are 0, and (0+13) Mod 13 = 0, so the tile is cleared.
-          If (((ny + RaftTurtleType) Mod RaftTurtleType) < 2) OrElse (((nx + GearFerryType) Mod
-            GearFerryType) < 2) Then
+          If (((ny + 13) Mod 13) < 2) OrElse (((nx + 17) Mod
+            17) < 2) Then
             map.SetScenarioTerrain(x, y, TerrainKind.Plains)
           End If
         End If
@@ -181,16 +179,15 @@ Public NotInheritable Class FirstScenarioClass
                                           False, 1, False, False, 3, False)
     Dim truck = New IndividualTypeClass(TruckType, "Truck", 80, 0, 0, 0, maximumAP, 5, 0, 2, False, 9, False, False, 1,
                                         False, False, 1, True)
-    ' Reads AttackValue from dogBase, so dogBase must be built before the condor. CoilGunType here
-    ' simply supplies the value 10.
+    ' Reads AttackValue from dogBase, so dogBase must be built before the condor.
     Dim condor = New IndividualTypeClass(CondorType, "Monstrous condor", 40, (dogBase.AttackValue * 2), 1, 1, maximumAP,
-                                         CoilGunType, CoilGunType, 3, False, 9, True, True, 1, False, False, 3, False)
+                                         10, 10, 3, False, 9, True, True, 1, False, False, 3, False)
     Dim monstrosaurus = New IndividualTypeClass(MonstrosaurusType, "The Monstrosaurus", 400, 100, 0, 1, maximumAP, 50,
-                                                50, LandingCraftType, False, 9, True, False, 2, True, True, 3, False)
+                                                50, 11, False, 9, True, False, 2, True, True, 3, False)
     Dim hippo = New IndividualTypeClass(HippoType, "Heavy Hippo", 250, 100, 1, 1, maximumAP, 50, 75,
-                                        PatrolCutterType, False, 9, True, False, 1, False, False, 3, False)
+                                        12, False, 9, True, False, 1, False, False, 3, False)
     Dim megaRocky = New IndividualTypeClass(MegaRockyType, "Mega-Rocky", 400, 200, 1, 6, maximumAP, 80, 80,
-                                            TuskRamType, False, 9, False, False, 1, False, True, 3, False)
+                                            16, False, 9, False, False, 1, False, True, 3, False)
     Dim riveter = New IndividualTypeClass(RiveterType, "Riveter", 75, 65, 1, 2, maximumAP, 30, 55, GearFerryType, True,
                                           9, False, False, 1, False, False, 3, False)
     Dim dynamo = New IndividualTypeClass(DynamoType, "Dynamo", 110, 35, 1, 1, maximumAP, 30, 50, ArcMonitorType, False,
@@ -210,7 +207,7 @@ Public NotInheritable Class FirstScenarioClass
                New IndividualTypeClass(RaftTurtleType, "Raft Turtle", 160, 0, 0, 0, maximumAP, 25, 0, 24, False, 9,
                                        False, False, 1, False, False, 3, False))
     result.Add(ReptiloidOrcaType,
-               New IndividualTypeClass(ReptiloidOrcaType, "Reptiloid Orca", 190, 165, 1, 1, maximumAP, ReedBargeType,
+               New IndividualTypeClass(ReptiloidOrcaType, "Reptiloid Orca", 190, 165, 1, 1, maximumAP, 15,
                                        0, 25, False, 9, True, False, 1, False, False, 3, False))
     result.Add(ReedBargeType,
                New IndividualTypeClass(ReedBargeType, "Reed Barge", 145, 0, 0, 0, maximumAP, 25, 0, 26, False, 9, False,
@@ -287,7 +284,7 @@ Public NotInheritable Class FirstScenarioClass
       ' Adds a fourth infantry unit at (2,7) and a Mega-Rocky at (18,8) with fixed positions.
       units.Add(CreateUnit(8, "Infantry 4", InfantryRegime, unitTypes(InfantryType), New Point(2, 7), 3,
                            nextIndividualId))
-      units.Add(CreateUnit(9, "Mega-Rocky 1", 3, unitTypes(MegaRockyType), New Point(ArcMonitorType, 8), 1,
+      units.Add(CreateUnit(9, "Mega-Rocky 1", 3, unitTypes(MegaRockyType), New Point(18, 8), 1,
                            nextIndividualId))
     Else
       For dogIndex = 0 To dogPositions.Length - 1
@@ -298,16 +295,16 @@ Public NotInheritable Class FirstScenarioClass
       Next
       ' The truck belongs to the guard regime and exists only outside the hippo branch.
       If truckPosition.HasValue Then
-        units.Add(CreateUnit(CoilGunType, "Truck 1", InfantryRegime, unitTypes(TruckType), truckPosition.Value, 1,
+        units.Add(CreateUnit(10, "Truck 1", InfantryRegime, unitTypes(TruckType), truckPosition.Value, 1,
                              nextIndividualId))
       End If
-      units.Add(CreateUnit(LandingCraftType, "Monstrous condor 1", DogRegime, unitTypes(CondorType),
+      units.Add(CreateUnit(11, "Monstrous condor 1", DogRegime, unitTypes(CondorType),
                            condorPosition, 2, nextIndividualId))
     End If
     If monstrosaurusPosition.HasValue Then
       Dim monstrosaurusType = unitTypes(FirstScenarioClass.MonstrosaurusType)
       ' The monstrosaurus gets regime 3 in the hippo branch and regime 2 otherwise.
-      units.Add(CreateUnit(PatrolCutterType, monstrosaurusType.Name, If(hippoOpponents, 3, DogRegime), monstrosaurusType,
+      units.Add(CreateUnit(12, monstrosaurusType.Name, If(hippoOpponents, 3, DogRegime), monstrosaurusType,
                            monstrosaurusPosition.Value, 1, nextIndividualId))
     End If
     Return New GameDataClass(map, players, regimes, unitTypes.Values, units, InfantryPlayer, flags, flagsToWin)
