@@ -635,11 +635,11 @@ Public Module UnitArt
             Return 64 * 1048576 + frame * 6 +
                 pose + If(left, 3, 0)
         End If
-        ' Sets 12 to 15 share the band at 128 * 1048576. RaftTurtleSet supplies 24, four sets
-        ' times six slots, as the frame stride, so set 14 Idle frame 2 facing right gives 48 + 12
-        ' = 60 above the band start.
+        ' Sets 12 to 15 share the band at 128 * 1048576 with a frame stride of 24, four sets
+        ' times six slots, so set 14 Idle frame 2 facing right gives 48 + 12 = 60 above the band
+        ' start.
         Return 128 * 1048576 +
-            frame * RaftTurtleSet +
+            frame * 24 +
             (setId - FirstSpriteId) * 6 +
             pose + If(left, 3, 0)
     End Function
@@ -651,10 +651,9 @@ Public Module UnitArt
         If frame < FrameCount Then
             Return FirstSpriteId + animationIndex * FrameCount + frame
         End If
-        ' Frames from 4 onward get even negative ids: 16 blocks per extra frame, two ids apart,
-        ' with MegaRockySpriteSetId supplying the 16. So frame 4 block 0 is -2, and frame 5 block
-        ' 8 is -2 - 2 * (16 + 8) = -50.
-        Return -2 - 2 * ((frame - FrameCount) * MegaRockySpriteSetId + animationIndex)
+        ' Frames from 4 onward get even negative ids: 16 blocks per extra frame, two ids apart.
+        ' So frame 4 block 0 is -2, and frame 5 block 8 is -2 - 2 * (16 + 8) = -50.
+        Return -2 - 2 * ((frame - FrameCount) * 16 + animationIndex)
     End Function
 
     ''' <summary>Identifies a frame identifier that belongs to a unit sprite.</summary>
