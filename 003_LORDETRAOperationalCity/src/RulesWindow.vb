@@ -163,7 +163,7 @@ Friend NotInheritable Class RulesWindow : Inherits WindowClass
             Next
         Next
         nextGroup.Visible = entries.Select(Function(e) e.Group).Distinct().Count() > 1
-        ' Depends on enum order: only topics from WorldMap onward offer Refresh.
+        ' Depends on enum order: only topics from Files onward offer Refresh.
         refresh.Visible = selected >= RulesTopic.Files
         UpdateButtons()
     End Sub

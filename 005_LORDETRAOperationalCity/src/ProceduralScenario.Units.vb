@@ -12,7 +12,7 @@ Partial Public NotInheritable Class ProceduralScenarioClass
         Dim neighbors = HexRulesClass.Neighbors(home)
         ' Maps under 96 hexes get six slots built from two neighbours. Larger maps use the
         ' home and all six neighbours, seven slots.
-        If settings.MapSize.Width * settings.MapSize.Height < 96 Then Return {home, neighbors(4),
+        If settings.MapSize.Width * settings.MapSize.Height < 96 Then Return {home, neighbors(3),
                 neighbors(2), neighbors(3), neighbors(2), neighbors(3)}
         Return {home}.Concat(neighbors).ToArray()
     End Function
